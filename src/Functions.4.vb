@@ -93,7 +93,7 @@ Partial Module Functions
                 XmlStr = xElem.ToString()
 
                 'Save Group master to Busy
-                If CBool(FI.SaveMasterFromXML(MasterName.AccountGroup, XmlStr, l_RetStr)) = False Then
+                If CBool(FI.SaveMasterFromXML(AGRP_MAST, XmlStr, l_RetStr)) = False Then
                     l_RetStr = "Account Group Name : " & changedName & " - " & l_RetStr
                     p_ErrStr &= l_RetStr
                     LogError(p_BusyPath, l_RetStr)
@@ -141,7 +141,7 @@ Partial Module Functions
             XmlStr = xElem.ToString()
 
             'Save Unit master to Busy
-            If CBool(FI.SaveMasterFromXML(MasterName.Unit, XmlStr, l_RetStr)) = False Then
+            If CBool(FI.SaveMasterFromXML(UNIT_MAST, XmlStr, l_RetStr)) = False Then
                 l_RetStr = "Unit Name : " & unitName & " - " & l_RetStr
                 p_ErrStr &= l_RetStr
                 LogError(p_BusyPath, l_RetStr)
@@ -286,7 +286,7 @@ Partial Module Functions
             xmlStr &= "</Currency>"
             xmlStr = RemoveJunkChars(xmlStr, 6)
 
-            If CBool(FI.SaveMasterFromXML(MasterName.Currency, xmlStr, l_RetStr)) = False Then
+            If CBool(FI.SaveMasterFromXML(CUR_MAST, xmlStr, l_RetStr)) = False Then
                 l_RetStr = "Currency Name : " & curCode & " - " & l_RetStr
                 p_ErrStr &= l_RetStr
                 LogError(p_BusyPath, l_RetStr)

@@ -9,7 +9,7 @@ Partial Module Functions
             Case "Op. Bal."
                 FullName2VchType = OP_BAL
             Case "Sales", "SALES", "Supply Outward", "SUPPLY OUTWARD", "GST Sales", "Sales Gst"
-                FullName2VchType = SALES
+                FullName2VchType = SALE
             Case "Purchase", "PURCHASE", "Supply Inward", "SUPPLY INWARD"
                 FullName2VchType = PURCHASE
             Case "Payment", "PAYMENT"
@@ -41,7 +41,7 @@ Partial Module Functions
             Case "Material Receipt", "Mat. Rcvd. from Party", "Mat. Rcvd. from Part", "Material In", "Receipt Note"
                 FullName2VchType = MATERIAL_RECEIPT
             Case "Sales Order"
-                FullName2VchType = SALES_ORDER
+                FullName2VchType = SALE_ORDER
             Case "Purchase Order"
                 FullName2VchType = PURCHASE_ORDER
             Case "Forms Received"
@@ -95,7 +95,7 @@ Partial Module Functions
         Select Case p_VchType
             Case OP_BAL
                 VchType2BusyFullName = "Op. Bal."
-            Case SALES
+            Case SALE
                 ' Both spellings chosen here are accepted by FullName2VchType, so the name maps
                 ' back to the same code whichever way this setting is.
                 If g_CompConfig.CallSalePurcAsSupply Then
@@ -145,7 +145,7 @@ Partial Module Functions
                 VchType2BusyFullName = "Mat. Issued to Party"
             Case MATERIAL_RECEIPT
                 VchType2BusyFullName = "Mat. Rcvd. from Party"
-            Case SALES_ORDER
+            Case SALE_ORDER
                 VchType2BusyFullName = "Sales Order"
             Case PURCHASE_ORDER
                 VchType2BusyFullName = "Purchase Order"
@@ -366,7 +366,7 @@ Text2Time_Err:
     Private Function getVchHeadNode(p_VchType As Integer) As String
 
         Select Case p_VchType
-            Case SALES
+            Case SALE
                 getVchHeadNode = "Sale"
             Case PURCHASE
                 getVchHeadNode = "Purchase"
@@ -378,7 +378,7 @@ Text2Time_Err:
                 getVchHeadNode = "StockJournal"
             Case STOCK_TRANSFER
                 getVchHeadNode = "StockTransfer"
-            Case SALES_ORDER
+            Case SALE_ORDER
                 getVchHeadNode = "SaleOrder"
             Case PURCHASE_ORDER
                 getVchHeadNode = "PurchaseOrder"

@@ -22,26 +22,6 @@ Partial Module Functions
 #Region "Configuration Variables"
     Public g_CompConfig As udtCompConfig
 
-    '**********************************************************************************************************
-    ' Datatype           : Structure
-    ' Name               : udtCompConfig
-    ' Purpose            : to load and store the configuration settings of the loaded company
-    '**********************************************************************************************************
-    Structure udtCompConfig
-        Dim CompName As String     ' Company Name
-        Dim StateName As String
-        Dim Country As Integer
-        Dim CountryName As String
-        Dim State As Integer
-        Dim DateType As Integer
-        Dim SalesTaxType As Integer
-        Dim MillionsFormat As Boolean
-        Dim CurFY As Date
-        Dim TimeFormat As Integer
-        Dim DateSeperator As String
-        Dim DecimalChar As String
-        Dim CallSalePurcAsSupply As Boolean
-    End Structure
 #End Region
 
 #Region "Busy Constants/Global Variables"
@@ -188,6 +168,28 @@ Partial Module Functions
     Public Const UDF_DATE_TIME As Integer = 8
     Public Const UDF_UNKNOWN As Integer = 9
     Public Const UDF_TIME As Integer = 12
+
+    '/Field types read by GetNodeValue; those GetCompConfig passes are the UDF constants above
+    Public Const ft_Text As Integer = UDF_TEXT
+    Public Const ft_Integer As Integer = UDF_INTEGER
+    Public Const ft_Float As Integer = UDF_DOUBLE
+    Public Const ft_Date As Integer = UDF_DATE
+    Public Const ft_Boolean As Integer = UDF_BOOLEAN
+    Public Const ft_DateTime As Integer = UDF_DATE_TIME
+    Public Const ft_Time As Integer = UDF_TIME
+    Public Const ft_AutoInc As Integer = 13
+    Public Const ft_Currency As Integer = 14
+
+    '/Voucher types CheckForDoubleEntryInTallyVch is given, as the Busy voucher type
+    Public Enum Tally_Voucher_Type
+        Payment = Functions.PAYMENT
+        Receipt = Functions.RECEIPT
+    End Enum
+
+    '/RemoveJunkChars part for account names put into voucher XML, escaped as the ledger import saves them
+    Public Enum JunkCharType
+        AccountName = 6
+    End Enum
 
     Public Const NEUTRAL = 0
     Public Const DEBIT = 1      '/Used in database, BS, trial
