@@ -28,7 +28,7 @@ Partial Class frmNotice
         '
         'frmNotice
         '
-        Me.ActiveControl = Me.cmdOk
+        Me.txtNotice.TabStop = False
         Me.AcceptButton = Me.cmdOk
         Me.CancelButton = Me.cmdOk
         Me.ClientSize = New System.Drawing.Size(800, 320)
