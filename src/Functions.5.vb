@@ -369,7 +369,7 @@ Partial Module Functions
         p_TallyXML = RemoveJunkChars(p_TallyXML, 3)
 
         Dim v_XmlDoc As XDocument = XDocument.Parse(p_TallyXML)
-        v_Nodes = v_XmlDoc.Descendants("GODOW0N")
+        v_Nodes = v_XmlDoc.Descendants("GODOWN")
         v_Count = v_Nodes.LongCount()
         v_Idx = 0
 

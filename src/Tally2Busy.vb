@@ -738,8 +738,9 @@ Public Class Tally2Busy
                 If blnFileCreated1 Then
 
                     Me.lblStatus.Text = "Processing Item Data"
-                    ' Units, material centres and items are imported in this order, all from
-                    ' TallyMasters.xml.
+                    ' Stock groups, units, material centres and items are imported in this order,
+                    ' all from TallyMasters.xml.
+                    Call ImportItemGroupMasterTallyToBusy(File.ReadAllText(strFilePath), strSkipCount, Me.PB1)
                     Call ImportMastersFromFile(strFilePath, strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus, "Unit")
                     Me.PB2.Value = 60
                     System.Windows.Forms.Application.DoEvents()
@@ -791,7 +792,7 @@ Public Class Tally2Busy
 
             'Get all Busy voucher types collection based on Tally vch type names (Reserved and custom types)
             Dim colVchTypes As Collection
-            colVchTypes = Await GetVchTypeListFromTally(Environment.MachineName & ":9000")
+            colVchTypes = Await GetVchTypeListFromTally(strTallyServer)
 
             Call CreateSTPT(strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus)
 

@@ -61,7 +61,7 @@ Friend Module BusyStore
             p_Err = "Invalid XML: " & ex.Message
             Return False
         End Try
-        Dim strName As String = Trim(If(xMast.Element("Name")?.Value, ""))
+        Dim strName As String = Trim(If(If(xMast.Element("Name"), xMast.Element("CurName"))?.Value, ""))
         If strName = "" Then
             p_Err = "Name is required."
             Return False

@@ -11,7 +11,7 @@ Public Class StartTests
                           dlg.Answer("Do you want to close?", "Yes")
                           Dim frm As New Global.Tally2Busy.Tally2Busy()
                           frm.Show()
-                          Assert.True(WaitFor(Function() Ctl(frm, "lblTallyComp").Text <> "", 15), String.Join("|", dlg.Seen) & frm.Text & Ctl(frm, "txtPort").Text & " open: " & String.Join(",", Application.OpenForms.Cast(Of Form).Select(Function(f) f.Name & "/" & f.Modal & "/" & f.Visible)))
+                          Assert.True(WaitFor(Function() Ctl(frm, "lblTallyComp").Text <> ""))
                           Assert.Equal("Sample Traders", Ctl(frm, "lblTallyComp").Text)
                           Assert.StartsWith("Notice: ", dlg.Seen(0))
                           frm.Close()

@@ -22,23 +22,41 @@ Public Module TestHost
         Return strDir
     End Function
 
+    Private ReadOnly m_Work As New System.Collections.Concurrent.BlockingCollection(Of Action)
+    Private m_UIThread As Thread
+
     ''' <summary>
-    ''' Runs the body on a thread of its own that has the Windows Forms synchronization context,
-    ''' as the program's own thread has, and passes on what it throws.
+    ''' Runs the body on the one thread that holds the program's forms, with the Windows Forms
+    ''' synchronization context as the program's own thread has (Mono posts every continuation to
+    ''' the first such thread), and passes on what it throws. Forms left open are then disposed.
     ''' </summary>
     Public Sub RunUI(p_Body As Action)
+        If m_UIThread Is Nothing Then
+            m_UIThread = New Thread(Sub()
+                                        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                                        For Each actWork As Action In m_Work.GetConsumingEnumerable()
+                                            actWork()
+                                        Next
+                                    End Sub) With {.IsBackground = True}
+            m_UIThread.SetApartmentState(ApartmentState.STA)
+            m_UIThread.Start()
+        End If
         Dim exCaught As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Try
-                                    SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-                                    p_Body()
-                                Catch ex As Exception
-                                    exCaught = ex
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
+        Using evtDone As New ManualResetEventSlim()
+            m_Work.Add(Sub()
+                           Try
+                               p_Body()
+                           Catch ex As Exception
+                               exCaught = ex
+                           Finally
+                               For Each frm As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                   frm.Dispose()
+                               Next
+                               evtDone.Set()
+                           End Try
+                       End Sub)
+            evtDone.Wait()
+        End Using
         If exCaught IsNot Nothing Then Throw New Exception(exCaught.Message, exCaught)
     End Sub
 
@@ -78,6 +96,34 @@ Public Module TestHost
         Next
     End Sub
 
+    ''' <summary>
+    ''' The main window as the program opens it, once its notice is answered.
+    ''' </summary>
+    Public Function OpenMain(p_Dialogs As Dialogs) As Form
+        p_Dialogs.Answer("frmNotice", "OK")
+        p_Dialogs.Answer("Do you want to close?", "Yes")
+        Dim frm As New Global.Tally2Busy.Tally2Busy()
+        frm.Show()
+        Assert.True(WaitFor(Function() p_Dialogs.Seen.Count > 0))
+        Return frm
+    End Function
+
+    ''' <summary>
+    ''' Types the Busy install folder and leaves the data folder, as a user does, and picks the
+    ''' company; with a Tally port, refreshes the Tally company from there.
+    ''' </summary>
+    Public Sub ChooseCompany(p_Form As Form, p_BusyPath As String, Optional p_TallyPort As Integer = 0)
+        Ctl(p_Form, "txtBusyPath").Text = p_BusyPath
+        Raise(p_Form, "txtBusyPath_LostFocus")
+        Raise(p_Form, "txtDataPath_Validated")
+        Ctl(p_Form, "cmbComp").SelectedIndex = 0
+        If p_TallyPort <> 0 Then
+            Ctl(p_Form, "txtPort").Text = CStr(p_TallyPort)
+            Raise(p_Form, "cmdRefreshTally_Click")
+            Assert.True(WaitFor(Function() Ctl(p_Form, "lblTallyComp").Text <> ""), "no Tally company at port " & p_TallyPort)
+        End If
+    End Sub
+
     Public Function Busy(p_DataPath As String) As XElement
         Return XElement.Load(Path.Combine(p_DataPath, "COMP0001", "BusyData.xml"))
     End Function
@@ -87,6 +133,10 @@ Public Module TestHost
     ''' </summary>
     Public Function Ctl(p_Form As Form, p_Name As String) As Object
         Return p_Form.Controls.Find(p_Name, True).First()
+    End Function
+
+    Public Function ItemsOf(p_Form As Form, p_Name As String) As String()
+        Return CType(Ctl(p_Form, p_Name).Items, IList).Cast(Of Object)().Select(Function(x) x.ToString()).ToArray()
     End Function
 
     Public Function Field(p_Obj As Object, p_Name As String) As Object
