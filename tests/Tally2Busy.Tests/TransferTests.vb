@@ -29,6 +29,50 @@ Public Class TransferTests
         Return p_Busy.Element("Masters").Elements("Master").Where(Function(m) CInt(m.@Type) = p_Type).Select(Function(m) m.@Name).ToArray()
     End Function
 
+    Private Shared Function Vch(p_Busy As XElement, p_No As String) As XElement
+        Return p_Busy.Element("Vouchers").Elements("Voucher").Single(Function(v) v.Descendants("VchNo").First().Value = p_No).Elements().First()
+    End Function
+
+    <Fact>
+    Public Sub VoucherTransferSavesEachImportableVoucher()
+        Using tally As New TallyStandIn(PORT)
+            RunUI(Sub()
+                      Using dlg As New Dialogs()
+                          dlg.Answer("frmMsg", "Skip")
+                          Dim xBusy As XElement = Transfer(True, True, dlg, New Date(2024, 4, 3))
+                          Assert.Contains("Imported Successfully: Voucher Import Done.", dlg.Seen)
+                          Assert.Contains("Duplicate Voucher Alert!: frmMsg", dlg.Seen)
+                          Assert.Equal({"S-1", "P-1", "S-2", "R-1", "PY-1", "J-1", "C-1", "R-2", "J-2"}, xBusy.Element("Vouchers").Descendants("VchNo").Where(Function(x) x.Parent.Parent.Name = "Voucher").Select(Function(x) x.Value).ToArray())
+
+                          Dim xSale As XElement = Vch(xBusy, "S-1")
+                          Assert.Equal("Sale", xSale.Name.LocalName)
+                          Assert.Equal("ABC Traders", xSale.Element("MasterName1").Value)
+                          Assert.Equal({"Widget", "10", "1000", "Sales", "B-01"}, {"ItemName", "Qty", "Amt", "SalesPurcAccName", "BatchNo"}.Select(Function(t) xSale.Descendants(t).First().Value).ToArray())
+                          Assert.Equal({"CGST (+)|90", "SGST (+)|90"}, xSale.Descendants("BSDetail").Select(Function(b) b.Element("BSName").Value & "|" & b.Element("Amt").Value).ToArray())
+                          Assert.Equal({"S-1", "1", "01-05-2024"}, {"RefNo", "Method", "DueDate"}.Select(Function(t) xSale.Element("BillByBillDetails").Descendants(t).First().Value).ToArray())
+
+                          Dim xPurc As XElement = Vch(xBusy, "P-1")
+                          Assert.Equal({"Gadget", "24", "2", "1200"}, {"ItemName", "Qty", "QtyAltUnit", "Amt"}.Select(Function(t) xPurc.Descendants(t).First().Value).ToArray())
+                          Assert.Equal({"IGST (+)|216"}, xPurc.Descendants("BSDetail").Select(Function(b) b.Element("BSName").Value & "|" & b.Element("Amt").Value).ToArray())
+
+                          ' Accounting-invoice mode: the sales ledger's item, tax ledgers as sundries.
+                          Dim xAccInv As XElement = Vch(xBusy, "S-2")
+                          Assert.Equal({"Sales|500"}, xAccInv.Descendants("ItemDetail").Select(Function(i) i.Element("ItemName").Value & "|" & i.Element("Amt").Value).ToArray())
+                          Assert.Equal({"CGST|45", "SGST|45"}, xAccInv.Descendants("BSDetail").Select(Function(b) b.Element("BSName").Value & "|" & b.Element("Amt").Value).ToArray())
+
+                          Assert.Equal({"ABC Traders|1180.00|2", "Cash|-1180.00|1"}, Vch(xBusy, "R-1").Descendants("AccDetail").Select(Function(a) a.Element("AccountName").Value & "|" & a.Element("AmtMainCur").Value & "|" & a.Element("AmountType").Value).ToArray())
+                          Assert.Equal("Payment", Vch(xBusy, "PY-1").Name.LocalName)
+                          Assert.Equal("Contra", Vch(xBusy, "C-1").Name.LocalName)
+                          Dim xForex As XElement = Vch(xBusy, "R-2").Descendants("AccDetail").First()
+                          Assert.Equal({"US Customer", "8000.00", "100.00", "80.00"}, {"AccountName", "AmtMainCur", "AmtAltCur", "AltCurConRate"}.Select(Function(t) xForex.Element(t).Value).ToArray())
+                          ' A name the ledger import cut and marked as a duplicate is used as saved.
+                          Assert.Equal("Northern Region Distribution Partners L*", Vch(xBusy, "J-2").Descendants("AccountName").First().Value)
+                          Assert.Contains("Vch Type : Memorandum, Vch No : M-1", File.ReadAllText(ErrorLog))
+                      End Using
+                  End Sub)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MastersTransferSavesEachMaster()
         Using tally As New TallyStandIn(PORT)
