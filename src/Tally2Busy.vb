@@ -219,6 +219,7 @@ Public Class Tally2Busy
         cmbComp.Enabled = False
         Try
             Dim colComp As Collection = GetBusyCompListSQL(g_serverName, g_sqlUserName, g_sqluserPassword, strErr)
+            If strErr <> "" Then Throw New Exception(strErr)
             ' Raised before the lists are cleared so that cmbComp_SelectedIndexChanged ignores the
             ' clear and refill. The Finally block resets it even when the query throws.
             _loadingCompanies = True

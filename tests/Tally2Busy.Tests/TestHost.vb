@@ -139,6 +139,23 @@ Public Module TestHost
         Return CType(Ctl(p_Form, p_Name).Items, IList).Cast(Of Object)().Select(Function(x) x.ToString()).ToArray()
     End Function
 
+    ''' <summary>
+    ''' Starts a stand-in from the test folder with mono, as its users run it, and waits for its port.
+    ''' </summary>
+    Public Function StartStandIn(p_Exe As String, p_Args As String, p_Port As Integer) As Process
+        Dim objProc As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(BinDir, p_Exe) & """ " & p_Args) With {.UseShellExecute = False})
+        For i As Integer = 1 To 100
+            Try
+                Using c As New TcpClient("127.0.0.1", p_Port)
+                    Return objProc
+                End Using
+            Catch ex As SocketException
+                Thread.Sleep(100)
+            End Try
+        Next
+        Return objProc
+    End Function
+
     Public Function Field(p_Obj As Object, p_Name As String) As Object
         Return p_Obj.GetType().GetField(p_Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(p_Obj)
     End Function
@@ -228,16 +245,7 @@ Public Class TallyStandIn
     Private ReadOnly m_Proc As Process
 
     Public Sub New(p_Port As Integer, Optional p_DataFile As String = Nothing)
-        m_Proc = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "TallyStub.exe") & """ """ & If(p_DataFile, Path.Combine(RepoRoot, "stubs", "TallyStub", "SampleCompany.xml")) & """ " & p_Port) With {.UseShellExecute = False})
-        For i As Integer = 1 To 100
-            Try
-                Using c As New TcpClient("127.0.0.1", p_Port)
-                    Exit Sub
-                End Using
-            Catch ex As SocketException
-                Thread.Sleep(100)
-            End Try
-        Next
+        m_Proc = StartStandIn("TallyStub.exe", """" & If(p_DataFile, Path.Combine(RepoRoot, "stubs", "TallyStub", "SampleCompany.xml")) & """ " & p_Port, p_Port)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
