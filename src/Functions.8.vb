@@ -24,9 +24,10 @@ Partial Module Functions
         End If
         Try
             Using writer As New StreamWriter(l_name, True)
-                ' One line per duplicate, as the full name and the changed name joined by "|",
+                ' One CRLF-ended line per duplicate, as GetDupLedgersListFromLog splits them: the
+                ' full name and the changed name joined by "|",
                 ' appended to the file.
-                writer.WriteLine(p_FullName & "|" & p_ChangedName)
+                writer.Write(p_FullName & "|" & p_ChangedName & vbCrLf)
             End Using
         Catch ex As Exception
             If p_MasterType = 2 Then

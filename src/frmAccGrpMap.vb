@@ -301,9 +301,10 @@ Public Class frmAccGrpMap
         Dim strLogFileName As String = p_CompFolderPath & IIf(Strings.Right(Trim(p_CompFolderPath), 1) <> "\", "\", "") & "Tally2BusyAccGrpMap.txt"
 
         Try
-            ' True opens the file for appending, so each call adds one line.
+            ' True opens the file for appending, so each call adds one line, ended with CRLF as
+            ' GetAccGrpMapFromLog splits them.
             Using objSw As New StreamWriter(strLogFileName, True)
-                objSw.WriteLine(p_TallyName & "|" & p_BusyName)
+                objSw.Write(p_TallyName & "|" & p_BusyName & vbCrLf)
             End Using
         Catch ex As Exception
             Console.WriteLine("Error logging Account Group Mapping: " & ex.Message)

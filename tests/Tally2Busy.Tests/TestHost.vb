@@ -170,7 +170,7 @@ End Module
 
 ''' <summary>
 ''' Answers the program's modal dialogs as a user would: a timer finds each one and applies the
-''' first rule whose text it contains (a button to click, or an action that reports True when
+''' latest rule whose text it contains (a button to click, or an action that reports True when
 ''' done); a dialog no rule fits is closed. Seen lists "title: text" of each, in order.
 ''' </summary>
 Public Class Dialogs
@@ -216,7 +216,7 @@ Public Class Dialogs
             For Each frm As Form In Application.OpenForms.Cast(Of Form)().ToList()
                 If Not frm.Modal OrElse Not frm.Visible OrElse m_Done.Contains(frm) Then Continue For
                 Dim strText As String = Text(frm)
-                Dim rule = m_Rules.FirstOrDefault(Function(r) strText.Contains(r.Item1))
+                Dim rule = m_Rules.LastOrDefault(Function(r) strText.Contains(r.Item1))
                 If rule Is Nothing Then
                     m_Done.Add(frm)
                     Seen.Add(strText)
