@@ -1,3 +1,5 @@
+Imports System.Diagnostics
+
 ''' <summary>
 ''' Jobs 6 to 8: a transfer from the Tally stand-in's sample company into the Busy stand-in's.
 ''' </summary>
@@ -7,13 +9,14 @@ Public Class TransferTests
     ''' <summary>
     ''' Runs a transfer from the main window, answering its questions, and returns the Busy data.
     ''' </summary>
-    Private Function Transfer(p_Masters As Boolean, p_Vouchers As Boolean, p_Dialogs As Dialogs, Optional p_ToDate As Date = Nothing) As XElement
+    Private Function Transfer(p_Masters As Boolean, p_Vouchers As Boolean, p_Dialogs As Dialogs, Optional p_ToDate As Date = Nothing, Optional p_BusyPath As String = Nothing, Optional p_ShowLog As String = "No") As XElement
         Dim strData As String = ""
-        Dim strBusy As String = NewBusy(strData)
+        Dim strBusy As String = If(p_BusyPath, NewBusy(strData))
+        strData = File.ReadAllText(Path.Combine(strBusy, "SYSTEM", "DP.txt")).Trim()
         DeleteLogs()
         p_Dialogs.Answer("Do you want to map account groups?", "No")
         p_Dialogs.Answer("Import Done.", "OK")
-        p_Dialogs.Answer("Show Log File?", "No")
+        p_Dialogs.Answer("Show Log File?", p_ShowLog)
         Dim frm As Form = OpenMain(p_Dialogs)
         ChooseCompany(frm, strBusy, PORT)
         Ctl(frm, "chkMasters").Checked = p_Masters
@@ -71,6 +74,32 @@ Public Class TransferTests
                       End Using
                   End Sub)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub SecondTransferLogsBusysRefusalsAndShowsTheLog()
+        Dim strData As String = ""
+        Dim strBusy As String = NewBusy(strData)
+        ' The notepad stand-in is found on PATH, as the README's start puts it there.
+        Environment.SetEnvironmentVariable("PATH", BinDir & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Using tally As New TallyStandIn(PORT)
+            RunUI(Sub()
+                      Using dlg As New Dialogs()
+                          Transfer(True, False, dlg, p_BusyPath:=strBusy)
+                          Transfer(True, False, dlg, p_BusyPath:=strBusy, p_ShowLog:="Yes")
+                      End Using
+                  End Sub)
+        End Using
+        Dim strLog As String = File.ReadAllText(ErrorLog)
+        Assert.Contains("Ledger Name : ABC Traders - 'ABC Traders' already exists.", strLog)
+        Assert.Contains("Item Name :  Widget - 'Widget' already exists.", strLog)
+        ' The notepad stand-in was started on the log, the Windows separator dropped on the way.
+        Dim objNotepad As Process = Nothing
+        Assert.True(WaitFor(Function()
+                                objNotepad = Process.GetProcesses().FirstOrDefault(Function(p) File.Exists("/proc/" & p.Id & "/cmdline") AndAlso File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("NotepadStandIn.exe") AndAlso File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("Tally2BusyErrorlog.txt"))
+                                Return objNotepad IsNot Nothing
+                            End Function, 20))
+        objNotepad.Kill()
     End Sub
 
     <Fact>
