@@ -8,6 +8,8 @@ Public Class RulesTests
     Private Shared Function OpenBusy(ByRef p_DataPath As String) As String
         Dim strBusy As String = NewBusy(p_DataPath)
         Dim strErr As String = ""
+        ' As a transfer starts: a window closed by an earlier test leaves the stop flag raised.
+        g_StopFlag = False
         Assert.True(InitializeBusyObjects(strBusy, p_DataPath, "COMP0001", 2024, strErr), strErr)
         Return strBusy
     End Function
