@@ -52,15 +52,19 @@ Friend Module BusyStore
         Return lst
     End Function
 
-    Friend Function SaveMaster(p_Type As Integer, p_XML As String, ByRef p_Err As String) As Boolean
-        CheckOpen()
-        Dim xMast As XElement
+    Private Function ParseXml(p_XML As String, ByRef p_Err As String) As XElement
         Try
-            xMast = XElement.Parse(p_XML)
+            Return XElement.Parse(p_XML)
         Catch ex As Exception
             p_Err = "Invalid XML: " & ex.Message
-            Return False
+            Return Nothing
         End Try
+    End Function
+
+    Friend Function SaveMaster(p_Type As Integer, p_XML As String, ByRef p_Err As String) As Boolean
+        CheckOpen()
+        Dim xMast As XElement = ParseXml(p_XML, p_Err)
+        If xMast Is Nothing Then Return False
         Dim strName As String = Trim(If(If(xMast.Element("Name"), xMast.Element("CurName"))?.Value, ""))
         If strName = "" Then
             p_Err = "Name is required."
@@ -83,13 +87,8 @@ Friend Module BusyStore
     ''' </summary>
     Friend Function SaveVoucher(p_Type As Integer, p_XML As String, ByRef p_Err As String) As Boolean
         CheckOpen()
-        Dim xVch As XElement
-        Try
-            xVch = XElement.Parse(p_XML)
-        Catch ex As Exception
-            p_Err = "Invalid XML: " & ex.Message
-            Return False
-        End Try
+        Dim xVch As XElement = ParseXml(p_XML, p_Err)
+        If xVch Is Nothing Then Return False
         Dim colRefs As New List(Of Tuple(Of String, Integer, String))
         For Each strTag In {"MasterName1", "AccountName", "SalesPurcAccName"}
             colRefs.AddRange(xVch.Descendants(strTag).Select(Function(x) Tuple.Create(x.Value, 2, "Account")))

@@ -66,6 +66,21 @@ Public Class SqlModeTests
     End Sub
 
     <Fact>
+    Public Sub RefusedSqlOpenTellsAReachableServerFromOneThatIsNot()
+        Dim strData As String = ""
+        Dim strBusy As String = NewBusy(strData)
+        Dim strErr As String = ""
+        Global.Tally2Busy.Functions.g_serverName = "localhost," & PORT
+        Global.Tally2Busy.Functions.g_sqlUserName = "SA"
+        Global.Tally2Busy.Functions.g_sqluserPassword = "Busy@123"
+        Assert.False(Global.Tally2Busy.Functions.InitializeBusyObjects(strBusy, "", "0001", 2022, strErr, True))
+        Assert.Equal(Global.Tally2Busy.Functions.SQL_COMPANY_BUSY_MSG, strErr)
+        Global.Tally2Busy.Functions.g_serverName = "localhost,1"
+        Assert.False(Global.Tally2Busy.Functions.InitializeBusyObjects(strBusy, "", "0001", 2024, strErr, True))
+        Assert.Equal("Unable to connect to database.", strErr)
+    End Sub
+
+    <Fact>
     Public Sub TransferOpensTheSqlCompanyInBusy()
         Dim strData As String = ""
         Dim strBusy As String = NewBusy(strData)
