@@ -93,7 +93,7 @@ Partial Module Functions
             Dim strAccXML As String = "", strItemXML As String = "", strBSXML As String = "", strBillXML As String = "", strBatchXML As String = ""
             Dim strMC As String = ""
 
-            ' Payment and receipt vouchers with one amount on the cash/bank side are in single
+            ' A payment whose debits, or a receipt whose credits, are all one amount is in single
             ' entry form; any other voucher is in double entry form.
             Dim blnDoubleEntry As Boolean = CheckForDoubleEntryInTallyVch(xLedgers.Select(Function(x) CStr(text2Dbl(x.Element("AMOUNT").Value))).ToArray(), CStr(intVchType))
 
