@@ -87,9 +87,7 @@ Public Class SqlModeTests
         Using tally As New TallyStandIn(9123)
             RunUI(Sub()
                       Using dlg As New Dialogs()
-                          dlg.Answer("Do you want to map account groups?", "No")
-                          dlg.Answer("Import Done.", "OK")
-                          dlg.Answer("Show Log File?", "No")
+                          dlg.AnswerTransfer()
                           Dim frm As Form = OpenMain(dlg)
                           Ctl(frm, "txtBusyPath").Text = strBusy
                           ChooseSql(frm, "Busy@123")

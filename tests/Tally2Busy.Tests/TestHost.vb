@@ -185,6 +185,15 @@ Public Class Dialogs
         m_Timer.Start()
     End Sub
 
+    ''' <summary>
+    ''' A transfer's questions: no group mapping now, OK to "Import Done.", and the log offer.
+    ''' </summary>
+    Public Sub AnswerTransfer(Optional p_ShowLog As String = "No")
+        Answer("Do you want to map account groups?", "No")
+        Answer("Import Done.", "OK")
+        Answer("Show Log File?", p_ShowLog)
+    End Sub
+
     Public Sub Answer(p_Text As String, p_Button As String)
         m_Rules.Add(Tuple.Create(Of String, Func(Of Form, Boolean))(p_Text, Function(f As Form) Click(f, p_Button)))
     End Sub

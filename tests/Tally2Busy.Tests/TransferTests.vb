@@ -14,9 +14,7 @@ Public Class TransferTests
         Dim strBusy As String = If(p_BusyPath, NewBusy(strData))
         strData = File.ReadAllText(Path.Combine(strBusy, "SYSTEM", "DP.txt")).Trim()
         DeleteLogs()
-        p_Dialogs.Answer("Do you want to map account groups?", "No")
-        p_Dialogs.Answer("Import Done.", "OK")
-        p_Dialogs.Answer("Show Log File?", p_ShowLog)
+        p_Dialogs.AnswerTransfer(p_ShowLog)
         Dim frm As Form = OpenMain(p_Dialogs)
         ChooseCompany(frm, strBusy, PORT)
         Ctl(frm, "chkMasters").Checked = p_Masters
