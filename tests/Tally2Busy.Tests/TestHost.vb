@@ -156,10 +156,6 @@ Public Module TestHost
         Return objProc
     End Function
 
-    Public Function Field(p_Obj As Object, p_Name As String) As Object
-        Return p_Obj.GetType().GetField(p_Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(p_Obj)
-    End Function
-
     ''' <summary>
     ''' Raises one of the form's event handlers, as the control's event does.
     ''' </summary>
