@@ -578,6 +578,9 @@ Public Class Tally2Busy
         End If
 
         m_InProcess = True
+        ' Mono leaves the window without keyboard focus after a dialog (the group mapping, the
+        ' questions above), so the form takes it for Escape to reach Tally2Busy_KeyDown.
+        Me.Focus()
         Dim strVchPayLoad As String = "" ' string containing xml request
         Dim strResponse As String
         If Me.chkMasters.Checked = True Then
@@ -1124,6 +1127,15 @@ Public Class Tally2Busy
 
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Mono leaves the window without keyboard focus when a dialog closes, and during a transfer no
+    ''' control that could take it back is enabled, so Escape would not reach Tally2Busy_KeyDown.
+    ''' The form is enabled again as a dialog closes; during a transfer it then takes the focus.
+    ''' </summary>
+    Private Sub Tally2Busy_EnabledChanged(sender As Object, e As EventArgs) Handles Me.EnabledChanged
+        If Me.Enabled And m_InProcess = True Then Me.Focus()
     End Sub
 
     Private Sub Tally2Busy_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed

@@ -32,18 +32,19 @@ Public Class MainWindowTests
             RunUI(Sub()
                       Using dlg As New Dialogs()
                           dlg.AnswerTransfer()
-                          dlg.Answer("Do you stop process?", "Yes")
+                          dlg.Answer("Do you stop process?", "No")
+                          dlg.Answer("frmMsg", "Skip")
                           Dim frm As Form = OpenMain(dlg)
                           ChooseCompany(frm, strBusy, 9123)
-                          Ctl(frm, "dtpToDate").Value = New Date(2024, 4, 3)
-                          ' Escape is pressed while the duplicate voucher question is up.
-                          dlg.Handle("frmMsg", Function(f)
-                                                   frm.BeginInvoke(Sub() frm.GetType().GetMethod("Tally2Busy_KeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {frm, New KeyEventArgs(Keys.Escape)}))
-                                                   Return Dialogs.Click(f, "Skip")
-                                               End Function)
+                          ' Escape is pressed once the transfer has started, after the mapping
+                          ' question, and again after the duplicate voucher question.
                           Ctl(frm, "cmdTransfer").PerformClick()
+                          PressEscape(frm)
+                          Assert.True(WaitFor(Function() dlg.Seen.Any(Function(s) s.EndsWith("frmMsg"))))
+                          dlg.Answer("Do you stop process?", "Yes")
+                          PressEscape(frm)
                           Assert.True(WaitFor(Function() Ctl(frm, "cmdTransfer").Enabled))
-                          Assert.Contains("Confirmation: Do you stop process?", dlg.Seen)
+                          Assert.Equal(2, dlg.Seen.FindAll(Function(s) s = "Confirmation: Do you stop process?").Count)
                           ' A stopped transfer does not offer its error log.
                           Assert.DoesNotContain(dlg.Seen, Function(s) s.Contains("Show Log File?"))
 
@@ -56,5 +57,14 @@ Public Class MainWindowTests
                       End Using
                   End Sub)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Presses Escape on the X display as a user does, the pointer on the main window: with no
+    ''' window manager the key goes to the window under the pointer.
+    ''' </summary>
+    Private Sub PressEscape(p_Form As Form)
+        Dim pt As Drawing.Point = p_Form.PointToScreen(New Drawing.Point(p_Form.ClientSize.Width \ 2, p_Form.ClientSize.Height \ 2))
+        Diagnostics.Process.Start("xdotool", "mousemove " & pt.X & " " & pt.Y & " key Escape").WaitForExit()
     End Sub
 End Class
