@@ -11,8 +11,9 @@ Partial Module Functions
 
 
     ''' <summary>
-    ''' Returns True unless one name occurs more than 40 times. Names are cut to 40 characters
-    ''' before comparison, so items that differ only after the 40th character count as duplicates.
+    ''' Returns True unless one name occurs more than 40 times or the XML can't be read. Names are
+    ''' cut to 40 characters before comparison, so items that differ only after the 40th character
+    ''' count as duplicates.
     ''' </summary>
     Public Function CanImportItemsTallyToBusy(ByVal p_TallyXML As String, ByRef p_ErrStr As String, ByRef itemscol As Collection) As Boolean
 
@@ -62,11 +63,12 @@ Partial Module Functions
                     End If
                     ' The last DupCnt characters are replaced by asterisks, so the name keeps its
                     ' length within 40. For example, the third "Bolt" becomes "Bo**".
-                    ItemName = Left(ItemName, Len(ItemName) - DupCnt) & StrDup(DupCnt, "*")
+                    ItemName = Left(ItemName, Math.Max(Len(ItemName) - DupCnt, 0)) & StrDup(DupCnt, "*")
                 End If
 
             Next
         Catch ex As Exception
+            CanImportItemsTallyToBusy = False
             p_ErrStr = "Error: " & ex.Message
         End Try
 
@@ -249,7 +251,7 @@ Partial Module Functions
         Dim warningString As String = ""
 
         Dim CategoryXml As String = "<TaxCategory>"
-        CategoryXml &= "<Name>" & p_TaxCatName & "</Name>"
+        CategoryXml &= "<Name>" & System.Security.SecurityElement.Escape(p_TaxCatName) & "</Name>"
 
         CategoryXml &= "<BranchEntries>"
 
@@ -293,8 +295,8 @@ Partial Module Functions
     ''' </summary>
     Public Function RemoveDuplicatesAndSumStocksAndPrices(ByRef MaterialCentre() As String, ByRef StockMCWIse() As String, ByRef AltStockMCWIse() As String,
         ByRef StockPriceMCWise() As String, MainUnit As String, altUnitReq As Boolean) As Boolean
-        Dim Stkdict As New Dictionary(Of String, Integer)
-        Dim AltStkdict As New Dictionary(Of String, Integer)
+        Dim Stkdict As New Dictionary(Of String, Double)
+        Dim AltStkdict As New Dictionary(Of String, Double)
         Dim pricedict As New Dictionary(Of String, Double)
 
 
@@ -397,12 +399,12 @@ Partial Module Functions
             ItemXmlPhyStkN &= "<PhysicalStockSubEntries>"
 
             ItemXmlPhyStkN &= "<SrNo>" & i + 1 & "</SrNo>"
-            ItemXmlPhyStkN &= "<BatchName>" & Trim(BatchName(i)) & "</BatchName>"
+            ItemXmlPhyStkN &= "<BatchName>" & System.Security.SecurityElement.Escape(Trim(BatchName(i))) & "</BatchName>"
 
-            If i <> ItemBatchExpPeriod.Length Then
+            If i < ItemBatchExpPeriod.Length Then
                 ' An expiry period that is not a date is turned into a date using the manufacture
                 ' date.
-                If getDateFromString(ItemBatchExpPeriod(i)).Equals("") And Not i = ItemBatchmfdOn.Length Then
+                If getDateFromString(ItemBatchExpPeriod(i)).Equals("") And i < ItemBatchmfdOn.Length Then
                     Dim takeResult As String = GetCorrectExpiryDate(ItemBatchmfdOn(i), ItemBatchExpPeriod(i))
                     ItemXmlPhyStkN &= "<ExpiryDate>" & takeResult & "</ExpiryDate>"
                 Else
@@ -412,7 +414,7 @@ Partial Module Functions
 
                 End If
             End If
-            If Not i = ItemBatchmfdOn.Length AndAlso Not ItemBatchmfdOn(i) = "" AndAlso Not ItemBatchmfdOn(i) = "" Then
+            If i < ItemBatchmfdOn.Length AndAlso Not ItemBatchmfdOn(i) = "" AndAlso Not ItemBatchmfdOn(i) = "" Then
                 Dim takeMfddate As String = getDateFromString(ItemBatchmfdOn(i))
                 ' A manufacture date that getDateFromString cannot read is tried again with
                 ' parseDate.
@@ -423,7 +425,7 @@ Partial Module Functions
                 ItemXmlPhyStkN &= "<MfgDate>" & takeMfddate & "</MfgDate>"
             End If
 
-            If Not i = ItemBatchActualQty.Length Then
+            If i < ItemBatchActualQty.Length Then
                 ItemXmlPhyStkN &= "<Qty>" & ExtractStock(Trim(ItemBatchActualQty(i)), "main") & "</Qty>"
                 ItemXmlPhyStkN &= "<AltQty>" & ExtractStock(Trim(ItemBatchActualQty(i)), "alt") & "</AltQty>"
             End If

@@ -158,7 +158,7 @@ Partial Module Functions
         End Try
     End Function
     Private Function ActionOnDuplicateVch(p_VchData As String, ByRef p_AppToAllVch As Boolean) As String
-        Dim objMsg As New frmMsg()
+        Using objMsg As New frmMsg()
         ' p_VchData is expected as "<vch type>|<vch no>". Both parts are required.
         Dim Vchdata = Split(p_VchData, "|")
         Dim VchType As String = Vchdata(0)
@@ -174,6 +174,7 @@ Partial Module Functions
         Else
             Return "Skip"
         End If
+        End Using
     End Function
 
 
@@ -433,6 +434,10 @@ Partial Module Functions
                     AmtAltCur = FI.DIVIDENUM(text2Dbl(Amt), text2Dbl(CurrencyConvRate))
                     PriceAltCur = FI.DIVIDENUM(text2Dbl(Price), text2Dbl(CurrencyConvRate))
                 End If
+                ' The discounted amount is the whole item's, from its total quantity, so it is
+                ' taken once and not again for each batch.
+                totalAmt = text2Dbl(Amt) : totalAmtAltCur = text2Dbl(AmtAltCur)
+                Exit For
             End If
             If Trim(Amt) = "" Then
                 Amt = "0"
@@ -524,7 +529,7 @@ Partial Module Functions
             strToRet += "<BatchDetails>"
             ' Batch serials restart at 1 for each item and are independent of the item SrNo.
             strToRet += "<SrNo>" & batchctr + 1 & "</SrNo>"
-            strToRet += "<BatchNo>" & batchno(batchctr) & "</BatchNo>"
+            strToRet += "<BatchNo>" & System.Security.SecurityElement.Escape(batchno(batchctr)) & "</BatchNo>"
             If batchctr <> BatchExpDate.Length Then 'expiry date
                 If getDateFromString(BatchExpDate(batchctr)).Equals("") And batchctr <> BatchMfgDate.Length Then
                     'expiry date is not given but mfg date is given

@@ -112,7 +112,7 @@ Partial Module Functions
             Return False
         End Try
     End Function
-    Private Sub saveItemsFromLedger(LedgerName As String, itemParentGrp As String, hsnCode As String, igstrateValue As String, cgstrateValue As String, taxability As String, p_errStr As String, p_busyPath As String)
+    Private Sub saveItemsFromLedger(LedgerName As String, itemParentGrp As String, hsnCode As String, igstrateValue As String, cgstrateValue As String, taxability As String, ByRef p_errStr As String, p_busyPath As String)
         Dim s As String = ""
         s = s & "<Item>"
         ' The same 40-character name is used for the item and for its sales and purchase accounts,
@@ -239,8 +239,9 @@ Partial Module Functions
             End If
         Next
         currency = currency.ToUpper()
-        ' The first matching test wins, so the order of these checks decides the result.
-        If currency.Contains("$") Then
+        ' The first matching test wins, so the order of these checks decides the result. A "$"
+        ' that is part of "S$" or "A$" is left to those tests below.
+        If System.Text.RegularExpressions.Regex.IsMatch(currency, "(^|[^SA])\$") Then
             result = "$"
             p_tallyCurrencyName = "$"
         ElseIf currency.Contains("U$") Then
@@ -279,10 +280,10 @@ Partial Module Functions
         ElseIf currency.Contains("A$") Then
             result = "A$"
             p_tallyCurrencyName = "A$"
-        ElseIf currency.Contains("AU") Then
+        ElseIf currency.Contains("AU") And Not currency.Contains("SAUDIRIYAL") Then
             result = "A$"
             p_tallyCurrencyName = "AU"
-        ElseIf currency.Contains("AUD") Then
+        ElseIf currency.Contains("AUD") And Not currency.Contains("SAUDIRIYAL") Then
             result = "A$"
             p_tallyCurrencyName = "AUD"
         ElseIf currency.Contains("¥") Then
@@ -315,7 +316,7 @@ Partial Module Functions
         ElseIf currency.Contains("SAR") Then
             result = "SAR"
             p_tallyCurrencyName = "SAR"
-        ElseIf currency.Contains("SAUDI RIYAL") Then
+        ElseIf currency.Contains("SAUDIRIYAL") Then
             result = "SAR"
             p_tallyCurrencyName = "SAUDI RIYAL"
         Else
@@ -391,14 +392,14 @@ Partial Module Functions
         Try
             Dim manufacturingDate As DateTime
             ' A blank or unreadable manufacturing date leaves manufacturingDate at
-            ' DateTime.MinValue, and relative expiries are counted from that.
+            ' DateTime.MinValue, and then a relative expiry gives "".
             If Not mfgDateStr.Trim().Equals("") Then
                 Dim parsedDate = parseDate(mfgDateStr)
                 If parsedDate.Equals("") Then
                     parsedDate = getDateFromString(mfgDateStr)
                 End If
                 If Not parsedDate.Equals("") Then
-                    manufacturingDate = getDateFromString(mfgDateStr)
+                    manufacturingDate = DateTime.ParseExact(parsedDate, "dd-MM-yyyy", CultureInfo.InvariantCulture)
                 End If
             End If
             Dim expiryDateStrMonth As String = expDate.ToLower().Trim()
@@ -420,6 +421,7 @@ Partial Module Functions
                 ' Without a unit word, the text is taken as an absolute expiry date.
                 Return parseDate(expDate)
             End If
+            If manufacturingDate = DateTime.MinValue Then Return ""
             Return expiryDate.ToString("dd-MM-yyyy")
         Catch
             Return ""

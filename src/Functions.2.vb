@@ -42,7 +42,9 @@ Partial Module Functions
                     If line.Contains("<VOUCHER") Then
                         bVchStarted = True
                     End If
-                    If bVchStarted Then sbFileData.AppendLine(line)
+                    ' A line that also opens the next voucher gives this one only its text up to
+                    ' the closing tag.
+                    If bVchStarted Then sbFileData.AppendLine(If(line.Contains("</VOUCHER>"), Left(line, InStr(line, "</VOUCHER>") + 9), line))
 
                     If line.Contains("</VOUCHER>") Then
                         bVchStarted = False
@@ -64,6 +66,7 @@ Partial Module Functions
                             line = line.Substring(line.IndexOf(("</VOUCHER>")))
                             line = line.Replace("</VOUCHER>", "")
                             sbFileData.AppendLine(line)
+                            bVchStarted = line.Contains("<VOUCHER")
                         End If
 
                         If i >= 500 Then
@@ -176,7 +179,7 @@ Partial Module Functions
                     If line.Contains(strsub1) Then
                         bMastStarted = True
                     End If
-                    If bMastStarted Then sbFileData.AppendLine(line)
+                    If bMastStarted Then sbFileData.AppendLine(If(line.Contains(strsub2), Left(line, InStr(line, strsub2) + Len(strsub2) - 1), line))
 
                     If line.Contains(strsub2) Then
                         bMastStarted = False
@@ -232,6 +235,7 @@ Partial Module Functions
                                 line = line.Substring(line.IndexOf((strsub2)))
                                 line = line.Replace(strsub2, "")
                                 sbFileData.AppendLine(line)
+                                bMastStarted = line.Contains(strsub1)
                             End If
                         End Try
                     End If
@@ -311,11 +315,13 @@ Partial Module Functions
                             sbCurrency.AppendLine(line)
                         End If
                     End If
+                    If analyzeItem And bMastStarted Then sbItemData.AppendLine(If(line.Contains(strsub2), Left(line, InStr(line, strsub2) + Len(strsub2) - 1), line))
                     ' Requiring bMastStarted keeps a stray closing tag from being counted.
                     If line.Contains(strsub2) And bMastStarted Then
                         bMastStarted = False
                         If line.Contains(strsub1) Then
                             bFirstMastOnly = True
+                            bMastStarted = line.Substring(line.IndexOf(strsub2)).Contains(strsub1)
                         End If
 
                         TotalMastRows += 1
@@ -348,7 +354,7 @@ Partial Module Functions
                                 sbItemData.Clear()
                                 If bFirstMastOnly Then
                                     bFirstMastOnly = False
-                                    line = line.Replace((strsub2), "")
+                                    line = line.Substring(line.IndexOf(strsub2)).Replace((strsub2), "")
                                     sbItemData.AppendLine(line)
                                 End If
                             End Try

@@ -298,13 +298,13 @@ Partial Module Functions
                             ' months; any other text is parsed as an explicit due date.
                             If InStr(DueDate, "day") > 0 Then
                                 DueDate = Replace(DueDate, "Days", "")
-                                Dim hval1 As Integer = CInt(DueDate)
+                                Dim hval1 As Integer = CInt(Val(DueDate))
                                 Dim dt1 As Date = DateAdd(DateInterval.Day, hval1, Convert.ToDateTime(BillDate))
                                 DueDate = dt1.ToString("dd-MM-yyyy")
 
                             ElseIf InStr(DueDate, "month") > 0 Then
                                 DueDate = Replace(DueDate, "Months", "")
-                                Dim mval1 As Integer = CInt(DueDate)
+                                Dim mval1 As Integer = CInt(Val(DueDate))
                                 Dim dt1 As Date = DateAdd(DateInterval.Month, mval1, Convert.ToDateTime(BillDate))
                                 DueDate = dt1.ToString("dd-MM-yyyy")
                             Else

@@ -37,7 +37,7 @@ Partial Module Functions
             If groupXMLnode.Value <> "0" And groupXMLnode.Elements.Count > 1 Then
                 Dim groupName = groupXMLnode.Attribute("NAME")?.Value
                 Dim reservedName = groupXMLnode.Attribute("RESERVEDNAME")?.Value
-                Dim parentGrpName = groupXMLnode.Element("PARENT").Value
+                Dim parentGrpName = groupXMLnode.Element("PARENT")?.Value
                 Dim parent As String = groupXMLnode.Element("PARENT")?.Value
 
                 'Add account groups including primary, so that these can be looked up later in AccountList
@@ -335,7 +335,7 @@ Partial Module Functions
         Dim l_List As New List(Of String)
         Dim l_Company As String = ""
         ' When the company is blank, the request carries no company selection.
-        If Trim(p_Company) <> "" Then l_Company = "<SVCURRENTCOMPANY>" & p_Company & "</SVCURRENTCOMPANY>"
+        If Trim(p_Company) <> "" Then l_Company = "<SVCURRENTCOMPANY>" & System.Security.SecurityElement.Escape(p_Company) & "</SVCURRENTCOMPANY>"
         Dim l_Payload As String = "<ENVELOPE><HEADER><VERSION>1</VERSION><TALLYREQUEST>Export</TALLYREQUEST>" &
             "<TYPE>Collection</TYPE><ID>All Masters</ID></HEADER><BODY><DESC>" &
             "<STATICVARIABLES><SVEXPORTFORMAT>$$SysName:XML</SVEXPORTFORMAT>" & l_Company & "</STATICVARIABLES>" &

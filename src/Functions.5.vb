@@ -32,7 +32,7 @@ Partial Module Functions
         End If
 
         If Trim$(p_Company) <> "" Then
-            v_StaticVars = "<SVCURRENTCOMPANY>" & p_Company & "</SVCURRENTCOMPANY>"
+            v_StaticVars = "<SVCURRENTCOMPANY>" & System.Security.SecurityElement.Escape(p_Company) & "</SVCURRENTCOMPANY>"
         End If
         v_Body = "<ENVELOPE>" & _
                  "<HEADER><TALLYREQUEST>Import Data</TALLYREQUEST></HEADER>" & _

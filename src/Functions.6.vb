@@ -42,7 +42,7 @@ Partial Module Functions
                 Dim mrpRate As String
                 Dim itemHSN As String
                 Dim remarks As String
-                Dim isBatchWise As Boolean
+                Dim isBatchWise As Boolean = False
                 Dim isPerishable As Boolean
                 Dim hasMfgDate As Boolean
                 Dim conFacType As String
@@ -87,7 +87,7 @@ Partial Module Functions
 
                 'For MailingName List
                 If Not item.Element("MAILINGNAME.LIST") Is Nothing Then
-                    If Not item.Element("MAILINGNAME.LIST").Element("MAILINGNAME").Equals("") Then
+                    If Not item.Element("MAILINGNAME.LIST").Element("MAILINGNAME")?.Value = "" Then
                         ' Mailing names are appended after the extra aliases taken from the name
                         ' list.
                         Dim MailingNames = item.Element("MAILINGNAME.LIST").Descendants("MAILINGNAME").Select(Function(x) x.Value).ToArray()
@@ -186,10 +186,10 @@ Partial Module Functions
 
                         rawMaterialXML = rawMaterialXML & "<BOM>"
                         rawMaterialXML = rawMaterialXML & "<Name>" & multiComponentListName & "</Name>"
-                        rawMaterialXML = rawMaterialXML & "<Item>" & newName & "</Item>"
+                        rawMaterialXML = rawMaterialXML & "<Item>" & ReplaceStr(newName, "<", "&lt;") & "</Item>"
 
                         Dim mfgMCNamesList = mcomp.Descendants("MULTICOMPONENTITEMLIST.LIST").Descendants("GODOWNNAME").Select(Function(x) x.Value).ToArray
-                        Dim wipMCNamesList = item.Descendants("MULTICOMPONENTITEMLIST.LIST").
+                        Dim wipMCNamesList = mcomp.Descendants("MULTICOMPONENTITEMLIST.LIST").
                             Where(Function(x) Not x.Element("NATUREOFITEM")?.Value = "Component").
                             Select(Function(x) x.Element("GODOWNNAME")?.Value).ToArray
 
@@ -212,18 +212,18 @@ Partial Module Functions
                         For x = 0 To ItemNames.Length - 1
                             If Trim(typeOfItem(x)) = "Component" Then
                                 rawMaterialXML = rawMaterialXML & "<ItemDetails>"
-                                rawMaterialXML = rawMaterialXML & "<Item>" & Left(ItemNames(x), 40) & "</Item>"
+                                rawMaterialXML = rawMaterialXML & "<Item>" & ReplaceStr(Left(ItemNames(x), 40), "<", "&lt;") & "</Item>"
                                 rawMaterialXML = rawMaterialXML & "<ItemType>2</ItemType>"
                                 ItemQuantity(x) = Trim(ItemQuantity(x))
                                 ' "10 Kg" gives unit "Kg" and quantity "10", split at the first
                                 ' space. A unit containing "=" or "of" is resolved from the full
                                 ' quantity text.
-                                Dim unit = Mid(ItemQuantity(x), InStr(ItemQuantity(x), " "))
+                                Dim unit = Mid(ItemQuantity(x), InStr(ItemQuantity(x) & " ", " "))
                                 unit = Trim(unit)
                                 If unit.Contains("=") Or unit.Contains("of") Then
                                     unit = ExtractUnits(ItemQuantity(x), "main")
                                 End If
-                                ItemQuantity(x) = Trim(Mid(ItemQuantity(x), 1, InStr(ItemQuantity(x), " ")))
+                                ItemQuantity(x) = Trim(Mid(ItemQuantity(x), 1, InStr(ItemQuantity(x) & " ", " ")))
                                 rawMaterialXML = rawMaterialXML & "<Qty>" & ItemQuantity(x) & "</Qty>"
                                 rawMaterialXML = rawMaterialXML & "<Unit>" & unit & "</Unit>"
                                 rawMaterialXML = rawMaterialXML & "<SrNo>" & x + 1 & "</SrNo>"
@@ -236,12 +236,12 @@ Partial Module Functions
                         For x = 0 To ItemNames.Length - 1
                             If Not Trim(typeOfItem(x)) = "Component" Then
                                 rawMaterialXML = rawMaterialXML & "<ItemDetails>"
-                                rawMaterialXML = rawMaterialXML & "<Item>" & Left(ItemNames(x), 40) & "</Item>"
+                                rawMaterialXML = rawMaterialXML & "<Item>" & ReplaceStr(Left(ItemNames(x), 40), "<", "&lt;") & "</Item>"
                                 rawMaterialXML = rawMaterialXML & "<ItemType>3</ItemType>"
                                 ItemQuantity(x) = Trim(ItemQuantity(x))
-                                Dim unit = Mid(ItemQuantity(x), InStr(ItemQuantity(x), " "))
+                                Dim unit = Mid(ItemQuantity(x), InStr(ItemQuantity(x) & " ", " "))
                                 unit = Trim(unit)
-                                ItemQuantity(x) = Trim(Mid(ItemQuantity(x), 1, InStr(ItemQuantity(x), " ")))
+                                ItemQuantity(x) = Trim(Mid(ItemQuantity(x), 1, InStr(ItemQuantity(x) & " ", " ")))
                                 rawMaterialXML = rawMaterialXML & "<Qty>" & ItemQuantity(x) & "</Qty>"
                                 rawMaterialXML = rawMaterialXML & "<Unit>" & unit & "</Unit>"
                                 rawMaterialXML = rawMaterialXML & "<SrNo>" & x + 1 & "</SrNo>"
@@ -681,9 +681,9 @@ Partial Module Functions
                 End If
             Next
         Catch ex As Exception
-            ' Any exception ends the whole import. It replaces p_ErrStr rather than appending to
-            ' it, so messages gathered from earlier items remain only in the log.
-            p_ErrStr = "Error: " & ex.Message
+            ' Any exception ends the whole import. It is added to the messages gathered from
+            ' earlier items.
+            p_ErrStr &= "Error: " & ex.Message
         End Try
     End Sub
 End Module

@@ -333,10 +333,9 @@ Text2Time_Err:
                 l_Hr = l_TimeList(LBound(l_TimeList))
                 l_Min = l_TimeList(LBound(l_TimeList) + 1)
                 l_Sec = l_TimeList(LBound(l_TimeList) + 2)
-                ' Leading zeros are lost on the way through Integer: "05-03-2023 14:07:09" is
-                ' rebuilt as "5-3-2023 14:7:9". CDate then reads it using the current culture's
-                ' date order.
-                GetDateTimeFromStr = CDate(l_Day & "-" & l_Month & "-" & l_Year & " " & l_Hr & ":" & l_Min & ":" & l_Sec)
+                ' The parts are taken as day, month and year whatever the current culture's date
+                ' order: "05-03-2023 14:07:09" is 5 March 2023.
+                GetDateTimeFromStr = New Date(l_Year, l_Month, l_Day, l_Hr, l_Min, l_Sec)
             End If
         End If
 
@@ -344,11 +343,11 @@ Text2Time_Err:
 
     End Function
 
-    Private Function GetDefaultValue(p_FldType As Integer) As VariantType
+    Private Function GetDefaultValue(p_FldType As Integer) As Object
 
         Select Case p_FldType
             Case ft_Text
-                GetDefaultValue = CInt("")
+                GetDefaultValue = ""
             Case ft_AutoInc, ft_Integer
                 GetDefaultValue = VariantType.Empty
             Case ft_Currency, ft_Float

@@ -258,15 +258,15 @@ Partial Module Functions
                     If (Trim(BillCreditPeriod) <> "") Then
                         If InStr(BillCreditPeriod, "day", CompareMethod.Text) > 0 Then
                             BillCreditPeriodTemp = Replace(BillCreditPeriod, "Days", "")
-                            Dim d_Duration As Integer = CInt(BillCreditPeriodTemp)
+                            Dim d_Duration As Integer = CInt(Val(BillCreditPeriodTemp))
                             BillCreditPeriod = (DateAdd(DateInterval.Day, d_Duration, dtBilldate)).ToString("dd-MM-yyyy")
                         ElseIf InStr(BillCreditPeriod, "week", CompareMethod.Text) > 0 Then
                             BillCreditPeriodTemp = Replace(BillCreditPeriod, "Weeks", "")
-                            Dim d_Duration As Integer = CInt(BillCreditPeriodTemp) * 7
+                            Dim d_Duration As Integer = CInt(Val(BillCreditPeriodTemp)) * 7
                             BillCreditPeriod = (DateAdd(DateInterval.Day, d_Duration, dtBilldate)).ToString("dd-MM-yyyy")
                         ElseIf InStr(BillCreditPeriod, "month", CompareMethod.Text) > 0 Then
                             BillCreditPeriod = Replace(BillCreditPeriod, "Months", "")
-                            Dim d_Duration As Integer = CInt(BillCreditPeriod)
+                            Dim d_Duration As Integer = CInt(Val(BillCreditPeriod))
                             BillCreditPeriod = (DateAdd(DateInterval.Month, d_Duration, dtBilldate)).ToString("dd-MM-yyyy")
                         Else
                             BillCreditPeriod = Convert.ToDateTime(BillCreditPeriod).ToString("dd-MM-yyyy")

@@ -40,10 +40,10 @@ Partial Module Functions
                         If strQty = "" Or strQty = "0" Then
                             BilledQty = 0
                         Else
-                            Dim Unit As String = Trim(Mid(strQty, InStr(strQty, " ")))
+                            Dim Unit As String = Trim(Mid(strQty, InStr(strQty & " ", " ")))
                             ' The number is the text before the first space, so "12.5 Nos" yields
-                            ' "12.5".
-                            strQty = Trim(Mid(strQty, 1, InStr(strQty, " ")))
+                            ' "12.5", and a bare "12" yields "12".
+                            strQty = Trim(Mid(strQty, 1, InStr(strQty & " ", " ")))
                             BilledQty = Convert.ToDouble(strQty)
                         End If
                     End If
@@ -53,8 +53,8 @@ Partial Module Functions
                         If strQty = "" Or strQty = "0" Then
                             BilledQtyAlt = 0
                         Else
-                            Dim Unit As String = Trim(Mid(strQty, InStr(strQty, " ")))
-                            strQty = Trim(Mid(strQty, 1, InStr(strQty, " ")))
+                            Dim Unit As String = Trim(Mid(strQty, InStr(strQty & " ", " ")))
+                            strQty = Trim(Mid(strQty, 1, InStr(strQty & " ", " ")))
                             BilledQtyAlt = Convert.ToDouble(strQty)
                         End If
                     End If
@@ -68,14 +68,14 @@ Partial Module Functions
                     TStr += "<ItemCode>" & ItemCode & "</ItemCode>"
                     TStr += "<MCCode>" & GodownCode & "</MCCode>"
                     TStr += "<SrNo>" & Ser & "</SrNo>"
-                    TStr += "<BatchNo>" & Bname & "</BatchNo>"
-                    TStr += "<ExpiryDate>" & ExpDate & "</ExpiryDate>"
+                    TStr += "<BatchNo>" & System.Security.SecurityElement.Escape(Bname) & "</BatchNo>"
+                    TStr += "<ExpiryDate>" & System.Security.SecurityElement.Escape(ExpDate) & "</ExpiryDate>"
                     TStr += "<Qty>" & BilledQty & "</Qty>"
                     TStr += "<QtyAltUnit>" & BilledQtyAlt & "</QtyAltUnit>"
                     TStr += "<MainUnitPrice>" & AmtMain & "</MainUnitPrice>"
                     TStr += "<AltUnitPrice>" & AmtAlt & "</AltUnitPrice>"
                     TStr += "<ItemSrNo>" & p_ItemSrNo & "</ItemSrNo>"
-                    TStr += "<MfgDate>" & mfgdate & "</MfgDate>"
+                    TStr += "<MfgDate>" & System.Security.SecurityElement.Escape(mfgdate) & "</MfgDate>"
                     TStr += "</BatchDetails>"
                 End If
             End If
@@ -321,6 +321,7 @@ Partial Module Functions
             Return CanImport
         Catch ex As Exception
             p_ErrStr = "Error: " & ex.Message
+            Return False
         End Try
         Return True
     End Function

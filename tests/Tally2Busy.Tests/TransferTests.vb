@@ -100,14 +100,37 @@ Public Class TransferTests
         objNotepad.Kill()
     End Sub
 
+    ''' <summary>
+    ''' The sample company with a group that names no parent, a bill due a day after it, a batch
+    ''' opening with a fraction and a bill of material line with no quantity.
+    ''' </summary>
+    Private Shared Function SampleWithOddMasters() As String
+        Dim xData As XElement = XElement.Load(Path.Combine(RepoRoot, "stubs", "TallyStub", "SampleCompany.xml"))
+        Dim xMasters As XElement = xData.Element("MASTERS")
+        xMasters.AddFirst(<GROUP NAME="Loose Group"><ISBILLWISEON>No</ISBILLWISEON><ISSUBLEDGER>No</ISSUBLEDGER></GROUP>)
+        xMasters.Elements("LEDGER").Single(Function(l) l.@NAME = "ABC Traders").Element("BILLALLOCATIONS.LIST").Element("BILLCREDITPERIOD").@P = "1 Day"
+        For Each xQty In xMasters.Elements("STOCKITEM").Single(Function(i) i.@NAME = "Widget").Descendants("OPENINGBALANCE")
+            xQty.Value = " 10.5 Nos"
+        Next
+        xMasters.Descendants("MULTICOMPONENTITEMLIST.LIST").Single(Function(l) l.Element("STOCKITEMNAME").Value = "Gadget").Element("ACTUALQTY").Value = ""
+        Dim strFile As String = Path.Combine(Path.GetTempPath(), "t2b-" & Guid.NewGuid().ToString("N") & ".xml")
+        xData.Save(strFile)
+        Return strFile
+    End Function
+
     <Fact>
     Public Sub MastersTransferSavesEachMaster()
-        Using tally As New TallyStandIn(PORT)
+        Using tally As New TallyStandIn(PORT, SampleWithOddMasters())
             RunUI(Sub()
                       Using dlg As New Dialogs()
                           Dim xBusy As XElement = Transfer(True, False, dlg)
                           Assert.Contains("Imported Successfully: Master Import Done.", dlg.Seen)
                           Assert.Contains("Local Debtors", Names(xBusy, 1))
+                          Assert.Contains("Loose Group", Names(xBusy, 1))
+                          Dim xAbc As XElement = xBusy.Element("Masters").Elements("Master").Single(Function(m) m.@Name = "ABC Traders")
+                          Assert.Equal("16-03-2024", xAbc.Descendants("DueDate").Single().Value)
+                          Dim xWidget As XElement = xBusy.Element("Masters").Elements("Master").Single(Function(m) m.@Name = "Widget" And m.@Type = "6")
+                          Assert.Equal("10.5", xWidget.Descendants("OPStockMainUnit").Single().Value)
                           Assert.Superset(New HashSet(Of String)({"Cash", "ABC Traders", "Sales", "CGST", "US Customer"}), New HashSet(Of String)(Names(xBusy, 2)))
                           Assert.Superset(New HashSet(Of String)({"Widget", "Gadget", "Assembly Kit", "Sales", "Purchase"}), New HashSet(Of String)(Names(xBusy, 6)))
                           Assert.Equal({"Nos", "Box", "Kg"}, Names(xBusy, 8))
