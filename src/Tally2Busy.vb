@@ -247,11 +247,12 @@ Public Class Tally2Busy
             cmbComp.Enabled = True
             If cmbComp.Items.Count > 0 Then
                 ' This selection happens while _loadingCompanies is still True, so
-                ' cmbComp_SelectedIndexChanged returns at once and does not fill the fin year
-                ' list.
+                ' cmbComp_SelectedIndexChanged returns at once; the fin year list is filled
+                ' below, once the load has succeeded.
                 cmbComp.SelectedIndex = 0
             End If
             _loadingCompanies = False
+            If _companiesLoaded Then cmbComp_SelectedIndexChanged(cmbComp, EventArgs.Empty)
         End Try
     End Sub
 
@@ -311,6 +312,9 @@ Public Class Tally2Busy
 
         If cmbComp.SelectedIndex < 0 Then
             MessageBox.Show("Select Company.")
+            Exit Sub
+        ElseIf cmbFinYear.Text.Length <> 4 Then
+            MessageBox.Show("Enter valid Financial Year.")
             Exit Sub
         End If
 
@@ -768,7 +772,7 @@ Public Class Tally2Busy
 
             strResponse = ""
 
-            If Me.chkVouchers.Checked = False Then
+            If Me.chkVouchers.Checked = False And g_StopFlag = False Then
                 MessageBox.Show("Master Import Done.", "Imported Successfully")
             End If
 
@@ -872,7 +876,7 @@ Public Class Tally2Busy
 
             Loop
 
-            MessageBox.Show("Voucher Import Done.", "Imported Successfully")
+            If g_StopFlag = False Then MessageBox.Show("Voucher Import Done.", "Imported Successfully")
 
         End If
 
@@ -1067,6 +1071,9 @@ Public Class Tally2Busy
 
         End If
 
+        m_InProcess = False
+        Me.cmdPreSaveCheck.Enabled = True : Me.cmdTransfer.Enabled = True
+        Me.Panel1.Enabled = True : Me.Panel2.Enabled = True
         Return If(blnImportError = True, False, True)
 
     End Function

@@ -94,7 +94,8 @@ Public Class frmAccGrpMap
             strResponse = RemoveJunkChars(strResponse, 2)
             strResponse = RemoveJunkChars(strResponse, 3)
 
-            ' XDocument.Parse throws on malformed XML, and nothing in this function catches it.
+            ' Malformed XML is reported and leaves the Tally list empty.
+            Try
             Dim xmlGroups As IEnumerable(Of XElement) = XDocument.Parse(strResponse).Descendants("GROUP")
             For Each xmlGroup As XElement In xmlGroups
                 Dim strName As String = xmlGroup.Attribute("NAME")?.Value
@@ -104,6 +105,9 @@ Public Class frmAccGrpMap
                     colResult.Add(strName)
                 End If
             Next
+            Catch ex As Exception
+                MessageBox.Show("Error : " & ex.Message)
+            End Try
         End If
 
         Return colResult
@@ -207,12 +211,12 @@ Public Class frmAccGrpMap
 
                 lvCombination.Items.Remove(lvCombination.SelectedItems(0))
                 ' The name goes back at the position recorded when the pair was made, not next to
-                ' its current neighbours.
-                lstTallyGrp.Items.Insert(tallyIdx, tallyItem)
-                ' With Retain checked, the Busy group was never removed, so it is not reinserted
-                ' here.
-                If chkRetainBusyGrp.Checked = False Then
-                    lstBusyGrp.Items.Insert(busyIdx, busyItem)
+                ' its current neighbours, or at the end when the list is now shorter.
+                lstTallyGrp.Items.Insert(Math.Min(tallyIdx, lstTallyGrp.Items.Count), tallyItem)
+                ' A Busy group still in its list (Retain was checked when it was mapped) is not
+                ' reinserted here.
+                If Not lstBusyGrp.Items.Contains(busyItem) Then
+                    lstBusyGrp.Items.Insert(Math.Min(busyIdx, lstBusyGrp.Items.Count), busyItem)
                 End If
             Else
                 MessageBox.Show("Please select an item to remove.", "Information", MessageBoxButtons.OK, MessageBoxIcon.Information)

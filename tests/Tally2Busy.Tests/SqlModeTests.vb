@@ -40,6 +40,8 @@ Public Class SqlModeTests
                       ChooseSql(frm, "Busy@123")
                       Assert.Equal({"Sample Traders", "Northwind Stores"}, ItemsOf(frm, "cmbComp"))
                       Assert.Equal({"0001", "0002"}, ItemsOf(frm, "lstCompany"))
+                      ' The first company, selected by the load, has its fin years at once.
+                      Assert.Equal({"2023", "2024"}, ItemsOf(frm, "cmbFinYear"))
                       Ctl(frm, "cmbComp").SelectedIndex = 1
                       Assert.Equal({"2024"}, ItemsOf(frm, "cmbFinYear"))
                       Ctl(frm, "cmbComp").SelectedIndex = 0
