@@ -161,10 +161,15 @@ Public Class RulesTests
                       Dim strVchs As String = (Voucher("Journal", "J-1", "Cash|-10.00", "ABC Traders|10.00") & Voucher("Journal", "J-2", "Cash|-20.00", "ABC Traders|20.00")).Replace("<TALLYMESSAGE>", "").Replace("</TALLYMESSAGE>", "")
                       File.WriteAllText(strFile, "<ENVELOPE><BODY>" & vbLf & strVchs.Replace("><", ">" & vbLf & "<").Replace("</VOUCHER>" & vbLf & "<VOUCHER>", "</VOUCHER><VOUCHER>") & vbLf & "</BODY></ENVELOPE>")
                       ImportVouchersFromFile(strFile, strBusy, New Collection From {VchType("Journal", JOURNAL)}, New Collection, New Collection, strErrors, New ProgressBar, New Label, New Collection, True, "Add", New Collection, False, False, New Collection, False, False)
-                      ' Item checks: 42 items of one name, the first two sharing a line, are counted
-                      ' and refused; text that can't be read is refused too.
-                      File.WriteAllText(strFile, String.Concat(Enumerable.Repeat("<STOCKITEM NAME=""Bolt"">" & vbLf & "<PARENT>Hardware</PARENT>" & vbLf & "</STOCKITEM>" & vbLf, 42)).Replace("</STOCKITEM>" & vbLf & "<STOCKITEM", "</STOCKITEM><STOCKITEM"))
-                      Assert.Equal(42L, getTotalMasterCount(strFile, "Item", New ProgressBar, New Label, "", True, blnCanImport))
+                      ' Item checks: 41 items of one name, each starting on the line that ends the
+                      ' one before, are counted and let through; a 42nd is refused, and so is text
+                      ' that can't be read.
+                      Dim strBolt As String = "<STOCKITEM NAME=""Bolt"">" & vbLf & "<PARENT>Hardware</PARENT>" & vbLf & "</STOCKITEM>"
+                      File.WriteAllText(strFile, String.Concat(Enumerable.Repeat(strBolt, 41)))
+                      Assert.Equal(41L, getTotalMasterCount(strFile, "Item", New ProgressBar, New Label, "", True, blnCanImport))
+                      Assert.True(blnCanImport)
+                      File.AppendAllText(strFile, strBolt)
+                      getTotalMasterCount(strFile, "Item", New ProgressBar, New Label, "", True, blnCanImport)
                       DisposeBusyObjects()
                   End Using
               End Sub)
@@ -173,6 +178,6 @@ Public Class RulesTests
         Assert.False(CanImportItemsTallyToBusy("<ENVELOPE>", "", New Collection))
         Dim xBusy As XElement = Busy(strData)
         Assert.Equal({"Pcs", "Dozen"}, xBusy.Element("Masters").Elements("Master").Where(Function(m) m.@Type = "8").Select(Function(m) m.@Name).ToArray())
-        Assert.Equal({"J-1", "J-2"}, xBusy.Element("Vouchers").Elements("Voucher").Select(Function(v) v.Descendants("VchNo").First().Value).ToArray())
+        Assert.Equal({"J-1|05-04-2024", "J-2|05-04-2024"}, xBusy.Element("Vouchers").Elements("Voucher").Select(Function(v) v.Descendants("VchNo").First().Value & "|" & v.Descendants("Date").First().Value).ToArray())
     End Sub
 End Class
