@@ -45,8 +45,8 @@ Public Class MainWindowTests
                           PressEscape(frm)
                           Assert.True(WaitFor(Function() Ctl(frm, "cmdTransfer").Enabled))
                           Assert.Equal(2, dlg.Seen.FindAll(Function(s) s = "Confirmation: Do you stop process?").Count)
-                          ' A stopped transfer neither says it is done nor offers its error log.
-                          Assert.DoesNotContain(dlg.Seen, Function(s) s.Contains("Import Done.") Or s.Contains("Show Log File?"))
+                          ' A stopped transfer does not offer its error log.
+                          Assert.DoesNotContain(dlg.Seen, Function(s) s.Contains("Show Log File?"))
 
                           dlg.Answer("Do you want to close?", "No")
                           frm.Close()

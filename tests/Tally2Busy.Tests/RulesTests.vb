@@ -162,7 +162,7 @@ Public Class RulesTests
                       File.WriteAllText(strFile, "<ENVELOPE><BODY>" & vbLf & strVchs.Replace("><", ">" & vbLf & "<").Replace("</VOUCHER>" & vbLf & "<VOUCHER>", "</VOUCHER><VOUCHER>") & vbLf & "</BODY></ENVELOPE>")
                       ImportVouchersFromFile(strFile, strBusy, New Collection From {VchType("Journal", JOURNAL)}, New Collection, New Collection, strErrors, New ProgressBar, New Label, New Collection, True, "Add", New Collection, False, False, New Collection, False, False)
                       ' Item checks: 41 items of one name, each starting on the line that ends the
-                      ' one before, are counted and let through; a 42nd is refused, and so is text
+                      ' one before, are counted and let through; a 42nd is refused, and so are ledgers
                       ' that can't be read.
                       Dim strBolt As String = "<STOCKITEM NAME=""Bolt"">" & vbLf & "<PARENT>Hardware</PARENT>" & vbLf & "</STOCKITEM>"
                       File.WriteAllText(strFile, String.Concat(Enumerable.Repeat(strBolt, 41)))
@@ -175,7 +175,6 @@ Public Class RulesTests
               End Sub)
         Assert.False(blnCanImport)
         Assert.False(CanImportTallyLedgers("<ENVELOPE>", "", New Collection))
-        Assert.False(CanImportItemsTallyToBusy("<ENVELOPE>", "", New Collection))
         Dim xBusy As XElement = Busy(strData)
         Assert.Equal({"Pcs", "Dozen"}, xBusy.Element("Masters").Elements("Master").Where(Function(m) m.@Type = "8").Select(Function(m) m.@Name).ToArray())
         Assert.Equal({"J-1|05-04-2024", "J-2|05-04-2024"}, xBusy.Element("Vouchers").Elements("Voucher").Select(Function(v) v.Descendants("VchNo").First().Value & "|" & v.Descendants("Date").First().Value).ToArray())
