@@ -44,7 +44,7 @@ Partial Module Functions
                     End If
                     ' A line that also opens the next voucher gives this one only its text up to
                     ' the closing tag.
-                    If bVchStarted Then sbFileData.AppendLine(If(line.Contains("</VOUCHER>"), Left(line, InStr(line, "</VOUCHER>") + 9), line))
+                    If bVchStarted Then sbFileData.AppendLine(UpToClosingTag(line, "</VOUCHER>"))
 
                     If line.Contains("</VOUCHER>") Then
                         bVchStarted = False
@@ -179,7 +179,7 @@ Partial Module Functions
                     If line.Contains(strsub1) Then
                         bMastStarted = True
                     End If
-                    If bMastStarted Then sbFileData.AppendLine(If(line.Contains(strsub2), Left(line, InStr(line, strsub2) + Len(strsub2) - 1), line))
+                    If bMastStarted Then sbFileData.AppendLine(UpToClosingTag(line, strsub2))
 
                     If line.Contains(strsub2) Then
                         bMastStarted = False
@@ -315,7 +315,7 @@ Partial Module Functions
                             sbCurrency.AppendLine(line)
                         End If
                     End If
-                    If analyzeItem And bMastStarted Then sbItemData.AppendLine(If(line.Contains(strsub2), Left(line, InStr(line, strsub2) + Len(strsub2) - 1), line))
+                    If analyzeItem And bMastStarted Then sbItemData.AppendLine(UpToClosingTag(line, strsub2))
                     ' Requiring bMastStarted keeps a stray closing tag from being counted.
                     If line.Contains(strsub2) And bMastStarted Then
                         bMastStarted = False
@@ -546,6 +546,14 @@ Partial Module Functions
             If CompareStr(p_Col(ColIndex), p_Item, False) = 0 Then i += 1
         Next
         Return i
+    End Function
+
+    ''' <summary>
+    ''' The line up to and including its first closing tag, or the whole line when it has none.
+    ''' </summary>
+    Private Function UpToClosingTag(p_Line As String, p_ClosingTag As String) As String
+        Dim intAt As Integer = p_Line.IndexOf(p_ClosingTag)
+        Return If(intAt < 0, p_Line, p_Line.Substring(0, intAt + p_ClosingTag.Length))
     End Function
 
 End Module
