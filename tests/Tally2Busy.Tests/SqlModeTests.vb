@@ -93,8 +93,6 @@ Public Class SqlModeTests
                           Dim frm As Form = OpenMain(dlg)
                           Ctl(frm, "txtBusyPath").Text = strBusy
                           ChooseSql(frm, "Busy@123")
-                          Ctl(frm, "cmbComp").SelectedIndex = 1
-                          Ctl(frm, "cmbComp").SelectedIndex = 0
                           Ctl(frm, "txtPort").Text = "9123"
                           Raise(frm, "cmdRefreshTally_Click")
                           Assert.True(WaitFor(Function() Ctl(frm, "lblTallyComp").Text <> ""))
