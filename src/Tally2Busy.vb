@@ -353,7 +353,6 @@ Public Class Tally2Busy
     Private Sub DeleteLedgerChangedLog()
         Dim strLogPath As String = Path.GetDirectoryName(Application.ExecutablePath)
         strLogPath = strLogPath + IIf(Strings.Right(Trim(strLogPath), 1) <> "\", "\", "") & "Tally2BusyDupLedlog.txt"
-        Dim colDupLedgers As New Collection
         If File.Exists(strLogPath) Then
             File.Delete(strLogPath)
         End If
@@ -365,7 +364,6 @@ Public Class Tally2Busy
     Private Sub DeleteItemChangedLog()
         Dim strLogPath As String = Path.GetDirectoryName(Application.ExecutablePath)
         strLogPath = strLogPath + IIf(Strings.Right(Trim(strLogPath), 1) <> "\", "\", "") & "Tally2BusyDupItemlog.txt"
-        Dim colDupItems As New Collection
         If File.Exists(strLogPath) Then
             File.Delete(strLogPath)
         End If
@@ -459,16 +457,16 @@ Public Class Tally2Busy
 
         ' mnuACGroupMap exists only from this point on. cmdMapAccGrp and the mapping prompt in the
         ' transfer both call PerformClick on it.
-        Dim mnuContexMenu As New ContextMenuStrip
+        Dim mnuContextMenu As New ContextMenuStrip
         Me.mnuACGroupMap = New ToolStripMenuItem("A/C Group Mapping")
 
-        mnuContexMenu.Items.Add(mnuACGroupMap)
+        mnuContextMenu.Items.Add(mnuACGroupMap)
 
         ' In debug mode the mapping item is reached through the Configurations button's context
         ' menu. Otherwise the separate mapping button takes that button's place.
         If g_DebugMode = True Then
             Me.mnuDefaultSTPT = New ToolStripMenuItem("Set Default Sale/Purchase Type")
-            mnuContexMenu.Items.Add(mnuDefaultSTPT)
+            mnuContextMenu.Items.Add(mnuDefaultSTPT)
 
             Me.cmdMapAccGrp.Visible = False
             Me.cmdConfig.Visible = True
@@ -478,7 +476,7 @@ Public Class Tally2Busy
             Me.cmdConfig.Visible = False
         End If
 
-        Me.cmdConfig.ContextMenuStrip = mnuContexMenu
+        Me.cmdConfig.ContextMenuStrip = mnuContextMenu
 
     End Sub
 
@@ -491,7 +489,7 @@ Public Class Tally2Busy
 
         If ValidateUserInput() = False Then Exit Sub
         g_StopFlag = False
-        Dim strSkipCount As String = ""
+        Dim strErrStr As String = ""
         Dim strBusyDBPath, strDataPath, strCompName As String
         Dim intFinYear As Int16
 
@@ -539,10 +537,10 @@ Public Class Tally2Busy
                 End If
             End If
 
-            ' strSkipCount carries the error message here and in every later step, so it is
+            ' strErrStr carries the error message here and in every later step, so it is
             ' cleared before steps whose message is checked.
-            If Not InitializeBusyObjects(strBusyDBPath, strDataPath, strCompName, intFinYear, strSkipCount, useSQL) Then
-                MessageBox.Show(strSkipCount, "Can't proceed!")
+            If Not InitializeBusyObjects(strBusyDBPath, strDataPath, strCompName, intFinYear, strErrStr, useSQL) Then
+                MessageBox.Show(strErrStr, "Can't proceed!")
                 Me.cmdPreSaveCheck.Enabled = True : Me.cmdTransfer.Enabled = True
                 Me.Panel1.Enabled = True : Me.Panel2.Enabled = True
                 Exit Sub
@@ -559,7 +557,7 @@ Public Class Tally2Busy
             ' The tracking key is the Busy company GUID plus the fin year, e.g. "<guid>_2023", so
             ' each year of a company is tracked separately.
             strCompGUID = m_CompGUID & "_" & intFinYear
-            Call UpdateCtrTrackingData("Tally2Busy", "Data Conversion", "InProcess", strSkipCount, strCompGUID)
+            Call UpdateCtrTrackingData("Tally2Busy", "Data Conversion", "InProcess", strErrStr, strCompGUID)
             Me.lblNotify.Visible = False
 
             '==============Normalize Tally Currencies
@@ -585,7 +583,7 @@ Public Class Tally2Busy
         ' Mono leaves the window without keyboard focus after a dialog (the group mapping, the
         ' questions above), so the form takes it for Escape to reach Tally2Busy_KeyDown.
         Me.Focus()
-        Dim strVchPayLoad As String = "" ' string containing xml request
+        Dim strPayLoad As String = "" ' string containing xml request
         Dim strResponse As String
         If Me.chkMasters.Checked = True Then
             '================================
@@ -598,35 +596,35 @@ Public Class Tally2Busy
                 colAccGrpMap = GetAccGrpMapFromLog(strBusyDataPath)
             End If
 
-            strVchPayLoad = "<ENVELOPE><HEADER><VERSION>1</VERSION><TALLYREQUEST>Export</TALLYREQUEST><TYPE>Collection</TYPE><ID>All Masters</ID></HEADER>"
-            strVchPayLoad = strVchPayLoad & "<BODY>"
-            strVchPayLoad = strVchPayLoad & "<DESC><STATICVARIABLES><SVEXPORTFORMAT>$$SysName:XML</SVEXPORTFORMAT></STATICVARIABLES>"
-            strVchPayLoad = strVchPayLoad & "<TDL><TDLMESSAGE><COLLECTION NAME=""All Masters"" ISMODIFY=""No""><TYPE>Group</TYPE><FETCH>*.*</FETCH></COLLECTION></TDLMESSAGE></TDL>"
-            strVchPayLoad = strVchPayLoad & "</DESC></BODY></ENVELOPE>"
+            strPayLoad = "<ENVELOPE><HEADER><VERSION>1</VERSION><TALLYREQUEST>Export</TALLYREQUEST><TYPE>Collection</TYPE><ID>All Masters</ID></HEADER>"
+            strPayLoad = strPayLoad & "<BODY>"
+            strPayLoad = strPayLoad & "<DESC><STATICVARIABLES><SVEXPORTFORMAT>$$SysName:XML</SVEXPORTFORMAT></STATICVARIABLES>"
+            strPayLoad = strPayLoad & "<TDL><TDLMESSAGE><COLLECTION NAME=""All Masters"" ISMODIFY=""No""><TYPE>Group</TYPE><FETCH>*.*</FETCH></COLLECTION></TDLMESSAGE></TDL>"
+            strPayLoad = strPayLoad & "</DESC></BODY></ENVELOPE>"
             Me.lblStatus.Text = "Fetching A/C Group Data from Tally"
 
             ' HEAVY CALL - Async wrapper
-            strResponse = Await GetTallyResponseAsync(strTallyServer, strVchPayLoad, strSkipCount)
+            strResponse = Await GetTallyResponseAsync(strTallyServer, strPayLoad, strErrStr)
 
             If strResponse <> "" Then
-                Call ImportAccountGroupsTallyToBusy(strResponse, strBusyDBPath, colAccGrpMap, strSkipCount, Me.PB1)
+                Call ImportAccountGroupsTallyToBusy(strResponse, strBusyDBPath, colAccGrpMap, strErrStr, Me.PB1)
                 Me.PB2.Value = 20
             Else
-                Console.WriteLine("Error: " & strSkipCount)
+                Console.WriteLine("Error: " & strErrStr)
             End If
 
             '===========================================
             'Get Ledgers Data
             Me.PB1.Value = 0
             strResponse = ""
-            strSkipCount = ""
+            strErrStr = ""
 
-            strVchPayLoad = "<ENVELOPE><HEADER><VERSION>1</VERSION><TALLYREQUEST>Export</TALLYREQUEST><TYPE>Collection</TYPE><ID>All Masters</ID></HEADER>"
-            strVchPayLoad = strVchPayLoad & "<BODY>"
-            strVchPayLoad = strVchPayLoad & "<DESC><STATICVARIABLES><SVEXPORTFORMAT>$$SysName:XML</SVEXPORTFORMAT>"
-            strVchPayLoad = strVchPayLoad & "</STATICVARIABLES>"
-            strVchPayLoad = strVchPayLoad & "<TDL><TDLMESSAGE><COLLECTION NAME=""All Masters"" ISMODIFY=""No""><TYPE>Ledger</TYPE><FETCH>*.*</FETCH></COLLECTION></TDLMESSAGE></TDL>"
-            strVchPayLoad = strVchPayLoad & "</DESC></BODY></ENVELOPE>"
+            strPayLoad = "<ENVELOPE><HEADER><VERSION>1</VERSION><TALLYREQUEST>Export</TALLYREQUEST><TYPE>Collection</TYPE><ID>All Masters</ID></HEADER>"
+            strPayLoad = strPayLoad & "<BODY>"
+            strPayLoad = strPayLoad & "<DESC><STATICVARIABLES><SVEXPORTFORMAT>$$SysName:XML</SVEXPORTFORMAT>"
+            strPayLoad = strPayLoad & "</STATICVARIABLES>"
+            strPayLoad = strPayLoad & "<TDL><TDLMESSAGE><COLLECTION NAME=""All Masters"" ISMODIFY=""No""><TYPE>Ledger</TYPE><FETCH>*.*</FETCH></COLLECTION></TDLMESSAGE></TDL>"
+            strPayLoad = strPayLoad & "</DESC></BODY></ENVELOPE>"
 
             Me.lblStatus.Text = "Fetching A/C Master Data from Tally"
             System.Windows.Forms.Application.DoEvents()
@@ -636,17 +634,17 @@ Public Class Tally2Busy
 
             ' Ledger and item masters are written to files in the application folder and read back
             ' from there. Both files are overwritten on every run.
-            Dim blnFileCreated As Boolean = Await GetTallyResponseToFileAsync(strTallyServer, strVchPayLoad, strSkipCount, strFilePath)
+            Dim blnLedgerFileCreated As Boolean = Await GetTallyResponseToFileAsync(strTallyServer, strPayLoad, strErrStr, strFilePath)
 
-            strVchPayLoad = "<ENVELOPE>< HEADER >< VERSION > 1 </ VERSION >< TALLYREQUEST > Export </ TALLYREQUEST >"
-            strVchPayLoad = strVchPayLoad & "< TYPE > Data </ TYPE >< ID > List of Accounts</ ID ></ HEADER >< BODY >< DESC >< STATICVARIABLES >"
-            strVchPayLoad = strVchPayLoad & "<AccountType>Stock Items</AccountType>"
-            strVchPayLoad = strVchPayLoad & "< SVEXPORTFORMAT >$$SysName: XML </ SVEXPORTFORMAT > </ STATICVARIABLES ></ DESC > </ BODY ></ ENVELOPE > "
+            strPayLoad = "<ENVELOPE>< HEADER >< VERSION > 1 </ VERSION >< TALLYREQUEST > Export </ TALLYREQUEST >"
+            strPayLoad = strPayLoad & "< TYPE > Data </ TYPE >< ID > List of Accounts</ ID ></ HEADER >< BODY >< DESC >< STATICVARIABLES >"
+            strPayLoad = strPayLoad & "<AccountType>Stock Items</AccountType>"
+            strPayLoad = strPayLoad & "< SVEXPORTFORMAT >$$SysName: XML </ SVEXPORTFORMAT > </ STATICVARIABLES ></ DESC > </ BODY ></ ENVELOPE > "
 
             ' ================ Masters import from file instead of variable so in case the data you are fetching is too large
             strFilePath = Path.Combine(strCurrentDir, "TallyMasters.xml")
             Me.lblStatus.Text = "Fetching Item Masters Data from Tally" : System.Windows.Forms.Application.DoEvents() 'To fetch the updated status at UI : Lables / Progress Bar etc
-            Dim blnFileCreated1 As Boolean = Await GetTallyResponseToFileAsync(strTallyServer, strVchPayLoad, strSkipCount, strFilePath)
+            Dim blnItemFileCreated As Boolean = Await GetTallyResponseToFileAsync(strTallyServer, strPayLoad, strErrStr, strFilePath)
 
             Me.PB2.Value = 30
             If g_StopFlag = False Then
@@ -654,25 +652,25 @@ Public Class Tally2Busy
 
                 ' Accounts are imported only when the ledger file was created. The item file is
                 ' checked separately below.
-                If blnFileCreated Then
+                If blnLedgerFileCreated Then
                     'if Multicurrency then first import currency masters other all the imports will fail.
                     Dim bMultiCurrencyOption As Boolean = False
                     Dim strTallyMastersFPath As String = Path.Combine(strCurrentDir, "TallyMasters.xml")
-                    Dim MMultiCurrencyColl As New Collection
-                    getTotalMasterCount(strTallyMastersFPath, "Currency", Me.PB1, Me.lblStatus, strSkipCount, False, False, False, MMultiCurrencyColl)
-                    Dim numMultiCurrency As Long = MMultiCurrencyColl.Count
+                    Dim colCurrencyNames As New Collection
+                    getTotalMasterCount(strTallyMastersFPath, "Currency", Me.PB1, Me.lblStatus, strErrStr, False, False, False, colCurrencyNames)
+                    Dim lngCurrencyCount As Long = colCurrencyNames.Count
                     Me.PB1.Value = 0
                     System.Windows.Forms.Application.DoEvents()
 
                     Dim bMultiCurrency As Boolean = False
                     ' Multi-currency is needed when Tally has more than one currency, or a single
                     ' one that is not the Indian base currency.
-                    If numMultiCurrency > 1 Then
+                    If lngCurrencyCount > 1 Then
                         ' Multiple currencies -> multi-currency required
                         bMultiCurrency = True
-                    ElseIf numMultiCurrency = 1 Then
+                    ElseIf lngCurrencyCount = 1 Then
                         ' Single currency: check if it's Indian base currency
-                        bMultiCurrency = Not IsIndianBaseCurrency(MMultiCurrencyColl.Item(1).ToString())
+                        bMultiCurrency = Not IsIndianBaseCurrency(colCurrencyNames.Item(1).ToString())
                     End If
 
                     If bMultiCurrency = True Then
@@ -694,27 +692,26 @@ Public Class Tally2Busy
                             End If
                         End If
 
-                        ImportMastersFromFile(strTallyMastersFPath, strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus, "Currency", bMultiCurrencyOption)
+                        ImportMastersFromFile(strTallyMastersFPath, strBusyDBPath, strErrStr, Me.PB1, Me.lblStatus, "Currency", bMultiCurrencyOption)
                         Me.PB1.Value = 0
                         System.Windows.Forms.Application.DoEvents()
                     End If
 
-                    Dim IsHierarchyProcessCompleted, blnFetchStatus As Boolean
-                    blnFetchStatus = True : IsHierarchyProcessCompleted = True
-                    Dim lngTotalData As Long
+                    Dim blnCanImportItems, blnCanImportLedgers As Boolean
+                    blnCanImportLedgers = True : blnCanImportItems = True
 
-                    ' These passes count records and check the group hierarchy. If either reports
-                    ' failure, the run stops before accounts and items are imported.
-                    lngTotalData = getTotalMasterCount(strFilePath, "Item", Me.PB1, Me.lblStatus, strSkipCount, True, IsHierarchyProcessCompleted, blnFetchStatus)
+                    ' These passes count records and check that items and ledgers can be imported.
+                    ' If either reports failure, the run stops before accounts and items are imported.
+                    Call getTotalMasterCount(strFilePath, "Item", Me.PB1, Me.lblStatus, strErrStr, True, blnCanImportItems, blnCanImportLedgers)
 
                     strFilePath = Path.Combine(strCurrentDir, "TallyLedgers.xml")
-                    lngTotalData = getTotalMasterCount(strFilePath, "Account", Me.PB1, Me.lblStatus, strSkipCount, True, IsHierarchyProcessCompleted, blnFetchStatus)
+                    Call getTotalMasterCount(strFilePath, "Account", Me.PB1, Me.lblStatus, strErrStr, True, blnCanImportItems, blnCanImportLedgers)
 
                     Me.PB1.Value = 0
                     System.Windows.Forms.Application.DoEvents()
 
                     ' This exit skips the tracking update, so the record stays at "InProcess".
-                    If blnFetchStatus = False Or IsHierarchyProcessCompleted = False Then
+                    If blnCanImportLedgers = False Or blnCanImportItems = False Then
                         m_InProcess = False : DisposeBusyObjects()
                         Me.PB1.Value = 0 : Me.PB2.Value = 0 : Me.lblStatus.Text = ""
                         Me.cmdPreSaveCheck.Enabled = True : Me.cmdTransfer.Enabled = True
@@ -725,17 +722,17 @@ Public Class Tally2Busy
                     '===================================================
                     'To import account Masters - We need to create hierarchy
                     'So it will add some delay due to serial processing.
-                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus, "Account", bMultiCurrencyOption, colAccGrpMap)
+                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strErrStr, Me.PB1, Me.lblStatus, "Account", bMultiCurrencyOption, colAccGrpMap)
                     Me.PB2.Value = 40
                     System.Windows.Forms.Application.DoEvents()
                 Else
-                    Console.WriteLine("Error: " & strSkipCount)
+                    Console.WriteLine("Error: " & strErrStr)
                 End If
             End If
 
             Me.PB1.Value = 0
             System.Windows.Forms.Application.DoEvents()
-            strResponse = "" : strSkipCount = ""
+            strResponse = "" : strErrStr = ""
 
             strFilePath = Path.Combine(strCurrentDir, "TallyMasters.xml")
 
@@ -743,30 +740,30 @@ Public Class Tally2Busy
             System.Windows.Forms.Application.DoEvents()
             If g_StopFlag = False Then
                 Call DeleteItemChangedLog()
-                If blnFileCreated1 Then
+                If blnItemFileCreated Then
 
                     Me.lblStatus.Text = "Processing Item Data"
                     ' Stock groups, units, material centres and items are imported in this order,
                     ' all from TallyMasters.xml.
-                    Call ImportItemGroupMasterTallyToBusy(File.ReadAllText(strFilePath), strSkipCount, Me.PB1)
-                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus, "Unit")
+                    Call ImportItemGroupMasterTallyToBusy(File.ReadAllText(strFilePath), strErrStr, Me.PB1)
+                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strErrStr, Me.PB1, Me.lblStatus, "Unit")
                     Me.PB2.Value = 60
                     System.Windows.Forms.Application.DoEvents()
 
-                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus, "Material Center")
+                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strErrStr, Me.PB1, Me.lblStatus, "Material Center")
                     Me.PB2.Value = 80
                     System.Windows.Forms.Application.DoEvents()
                     ' Cleared so that only item messages remain for the tracking update.
-                    strSkipCount = ""
+                    strErrStr = ""
 
-                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus, "Item")
+                    Call ImportMastersFromFile(strFilePath, strBusyDBPath, strErrStr, Me.PB1, Me.lblStatus, "Item")
 
                     '=================================================
                     Me.PB2.Value = 100
                     System.Windows.Forms.Application.DoEvents()
 
                 Else
-                    Console.WriteLine("Error: " & strSkipCount)
+                    Console.WriteLine("Error: " & strErrStr)
                 End If
             End If
 
@@ -781,11 +778,11 @@ Public Class Tally2Busy
         If g_StopFlag = False And Me.chkVouchers.Checked Then
 
             Dim colDupLedgers As Collection
-            Dim colVchDupLedgers As Collection
+            Dim colDupItems As Collection
 
             ' Both lists are read once and passed to every day's voucher import.
-            colDupLedgers = GetDupLedgersListFromLog(2)
-            colVchDupLedgers = GetDupLedgersListFromLog(6)
+            colDupLedgers = GetDupLedgersListFromLog(ACC_MAST)
+            colDupItems = GetDupLedgersListFromLog(ITEM_MAST)
 
             Dim dtmFromDate As Date, dtmToDate As Date, dtmCurrentDate As Date
             Dim lngNoOfDays As Long, lngIteration As Long
@@ -802,26 +799,26 @@ Public Class Tally2Busy
             Dim colVchTypes As Collection
             colVchTypes = Await GetVchTypeListFromTally(strTallyServer)
 
-            Call CreateSTPT(strBusyDBPath, strSkipCount, Me.PB1, Me.lblStatus)
+            Call CreateSTPT(strBusyDBPath, strErrStr, Me.PB1, Me.lblStatus)
 
-            'Array used for PO / GRN voucher
-            Dim arrColAccBillData As New Collection
-            Dim blnAccBillData As Boolean = False
-            Dim strDOChln_wong_no As String = ""
-            Dim arrColDOChlnLineData As Collection
-            arrColDOChlnLineData = New Collection
-            Dim blnDOChlnLine As Boolean = False
+            'Duplicate-voucher answers and bill sundries, carried from day to day
+            Dim colDupVchKeys As New Collection
+            Dim blnAppToAllVch As Boolean = False
+            Dim strUserChoiceForDupVch As String = ""
+            Dim colBS As Collection
+            colBS = New Collection
+            Dim blnSalePurRetEnabled As Boolean = False
 
-            'array used for multicurrency feature
-            Dim blnMultiCurrency As Boolean = False
-            Dim arrColMultiCurrency As Collection
-            arrColMultiCurrency = New Collection
-            Dim blnMultiCurrencyData As Boolean = False
+            'Switches turned on and warnings given, carried from day to day
+            Dim blnAccVchModeWarningGiven As Boolean = False
+            Dim colAccVchSeriesCode As Collection
+            colAccVchSeriesCode = New Collection
+            Dim blnSalePurchaseOrderWarningGiven As Boolean = False
 
             ' Single entry is switched off and Busy objects are reopened before any voucher is
             ' posted, so the change covers the whole voucher run.
             If Not Comp.DoubleEntry Then
-                Call switchOffSingleEntry(strSkipCount)
+                Call switchOffSingleEntry(strErrStr)
             End If
 
             Dim strMsg As String = ""
@@ -837,16 +834,16 @@ Public Class Tally2Busy
                 lngIteration = lngIteration + 1
 
                 Me.lblStatus.Text = "Fetching Vch Data from Tally(" & dtmCurrentDate.ToString("dd-MMM-yyyy") & ")"
-                strVchPayLoad = GetTallyPayLoad(TallyRequestType.Voucher_Request, dtmFromDate, dtmToDate, dtmCurrentDate)
+                strPayLoad = GetTallyPayLoad(TallyRequestType.Voucher_Request, dtmFromDate, dtmToDate, dtmCurrentDate)
 
-                strSkipCount = ""
+                strErrStr = ""
                 Me.lblStatus.Text = "Importing Vch Data(" & dtmCurrentDate.ToString("dd-MMM-yyyy") & ")"
                 System.Windows.Forms.Application.DoEvents()
-                Dim strVchResponse As String = Await GetTallyResponseAsync(strTallyServer, strVchPayLoad, strSkipCount)
+                Dim strVchResponse As String = Await GetTallyResponseAsync(strTallyServer, strPayLoad, strErrStr)
 
                 ' A day with an error message or an empty reply is written to the console and
                 ' skipped, and the loop moves on to the next day.
-                If strSkipCount = "" And strVchResponse <> "" Then
+                If strErrStr = "" And strVchResponse <> "" Then
 
                     ' The cutoff counts characters of the string, not bytes. Larger replies go
                     ' through TallyVouchers.xml in the application folder.
@@ -857,13 +854,13 @@ Public Class Tally2Busy
                         ' Dropping the reference lets the large string be collected before the
                         ' file import runs.
                         strVchResponse = Nothing
-                        ImportVouchersFromFile(dataPath, strBusyDBPath, colVchTypes, colDupLedgers, colVchDupLedgers, strSkipCount, Me.PB1, Me.lblStatus, arrColAccBillData, blnAccBillData, strDOChln_wong_no, arrColDOChlnLineData, blnDOChlnLine, blnMultiCurrency, arrColMultiCurrency, blnMultiCurrencyData, chkMasters.Checked)
+                        ImportVouchersFromFile(dataPath, strBusyDBPath, colVchTypes, colDupLedgers, colDupItems, strErrStr, Me.PB1, Me.lblStatus, colDupVchKeys, blnAppToAllVch, strUserChoiceForDupVch, colBS, blnSalePurRetEnabled, blnAccVchModeWarningGiven, colAccVchSeriesCode, blnSalePurchaseOrderWarningGiven, chkMasters.Checked)
                     Else
-                        Call ImportVouchersTallyToBusy(strVchResponse, strBusyDBPath, colVchTypes, colDupLedgers, colVchDupLedgers, strSkipCount, Me.PB1, arrColAccBillData, blnAccBillData, strDOChln_wong_no, arrColDOChlnLineData, blnDOChlnLine, blnMultiCurrency, arrColMultiCurrency, blnMultiCurrencyData, Me.chkMasters.Checked)
+                        Call ImportVouchersTallyToBusy(strVchResponse, strBusyDBPath, colVchTypes, colDupLedgers, colDupItems, strErrStr, Me.PB1, colDupVchKeys, blnAppToAllVch, strUserChoiceForDupVch, colBS, blnSalePurRetEnabled, blnAccVchModeWarningGiven, colAccVchSeriesCode, blnSalePurchaseOrderWarningGiven, Me.chkMasters.Checked)
                     End If
 
                 Else
-                    Console.WriteLine("Error: " & strSkipCount)
+                    Console.WriteLine("Error: " & strErrStr)
 
                 End If
 
@@ -883,12 +880,12 @@ Public Class Tally2Busy
         ' A stopped run writes no final status and shows no completion message.
         If g_StopFlag = False Then
             If IO.File.Exists(strErrLogPath) = True Then
-                Call UpdateCtrTrackingData("Tally2Busy", "Data Conversion", "Partial Completed", strSkipCount, strCompGUID)
+                Call UpdateCtrTrackingData("Tally2Busy", "Data Conversion", "Partial Completed", strErrStr, strCompGUID)
                 If MessageBox.Show("Task Completed with some error. Show Log File?", "Show Error Log", MessageBoxButtons.YesNo) = MsgBoxResult.Yes Then
                     Process.Start("notepad.exe", strErrLogPath)
                 End If
             Else
-                Call UpdateCtrTrackingData("Tally2Busy", "Data Conversion", "Completed", strSkipCount, strCompGUID)
+                Call UpdateCtrTrackingData("Tally2Busy", "Data Conversion", "Completed", strErrStr, strCompGUID)
 
             End If
         End If
@@ -908,15 +905,15 @@ Public Class Tally2Busy
     ''' </summary>
     Private Async Function GetTallyCurrentCompName() As Task(Of String)
         Dim strTallyCompName As String = ""
-        Dim strTallyServer, strResponse, strVchPayLoad, strSkipCount As String
+        Dim strTallyServer, strResponse, strPayLoad, strErrStr As String
 
         strTallyServer = Trim(Me.txtTallyServer.Text) & ":" & Trim(Me.txtPort.Text)
-        strVchPayLoad = GetTallyPayLoad(TallyRequestType.Voucher_Request, Today(), Today(), Today())
+        strPayLoad = GetTallyPayLoad(TallyRequestType.Voucher_Request, Today(), Today(), Today())
         strResponse = ""
-        strSkipCount = ""
+        strErrStr = ""
 
 
-        strResponse = Await GetTallyResponseAsync(strTallyServer, strVchPayLoad, strSkipCount)
+        strResponse = Await GetTallyResponseAsync(strTallyServer, strPayLoad, strErrStr)
 
         If strResponse <> "" Then
             ' Three cleanup passes run before parsing; a parse failure still yields "".
@@ -955,7 +952,7 @@ Public Class Tally2Busy
     ''' </summary>
     Private Async Function PreSaveCheck() As Task(Of Boolean)
         g_StopFlag = False
-        Dim strSkipCount As String = ""
+        Dim strErrStr As String = ""
         Dim strBusyDBPath, strDataPath, strCompName As String
         Dim intFinYear As Int16
 
@@ -968,7 +965,7 @@ Public Class Tally2Busy
 
         strTallyServer = Trim(Me.txtTallyServer.Text) & ":" & Trim(Me.txtPort.Text)
 
-        Dim colAccBillData = New Collection
+        Dim colItems = New Collection
         Dim colDupLedgerList = New Collection
 
         Dim strErrLogPath As String
@@ -1003,45 +1000,45 @@ Public Class Tally2Busy
         End If
 
         m_InProcess = True
-        Dim strVchPayLoad As String = "" ' string containing xml request
+        Dim strPayLoad As String = "" ' string containing xml request
         Dim strResponse As String
         If Me.chkMasters.Checked = True Then
             Me.PB1.Value = 0
 
             strResponse = ""
-            strSkipCount = ""
-            strVchPayLoad = "<ENVELOPE><HEADER><VERSION>1</VERSION><TALLYREQUEST>Export</TALLYREQUEST><TYPE>Collection</TYPE><ID>All Masters</ID></HEADER>"
-            strVchPayLoad = strVchPayLoad & "<BODY>"
-            strVchPayLoad = strVchPayLoad & "<DESC><STATICVARIABLES><SVEXPORTFORMAT>$$SysName:XML</SVEXPORTFORMAT>"
-            strVchPayLoad = strVchPayLoad & "</STATICVARIABLES>"
-            strVchPayLoad = strVchPayLoad & "<TDL><TDLMESSAGE><COLLECTION NAME=""All Masters"" ISMODIFY=""No""><TYPE>Ledger</TYPE><FETCH>*.*</FETCH></COLLECTION></TDLMESSAGE></TDL>"
-            strVchPayLoad = strVchPayLoad & "</DESC></BODY></ENVELOPE>"
+            strErrStr = ""
+            strPayLoad = "<ENVELOPE><HEADER><VERSION>1</VERSION><TALLYREQUEST>Export</TALLYREQUEST><TYPE>Collection</TYPE><ID>All Masters</ID></HEADER>"
+            strPayLoad = strPayLoad & "<BODY>"
+            strPayLoad = strPayLoad & "<DESC><STATICVARIABLES><SVEXPORTFORMAT>$$SysName:XML</SVEXPORTFORMAT>"
+            strPayLoad = strPayLoad & "</STATICVARIABLES>"
+            strPayLoad = strPayLoad & "<TDL><TDLMESSAGE><COLLECTION NAME=""All Masters"" ISMODIFY=""No""><TYPE>Ledger</TYPE><FETCH>*.*</FETCH></COLLECTION></TDLMESSAGE></TDL>"
+            strPayLoad = strPayLoad & "</DESC></BODY></ENVELOPE>"
             Me.lblStatus.Text = "Fetching A/C Master Data from Tally"
-            strResponse = Await GetTallyResponseAsync(strTallyServer, strVchPayLoad, strSkipCount)
+            strResponse = Await GetTallyResponseAsync(strTallyServer, strPayLoad, strErrStr)
             Me.PB2.Value = 30
             If g_StopFlag = False Then
                 If strResponse <> "" Then
-                    If CanImportTallyLedgers(strResponse, strSkipCount, colDupLedgerList) = False Then
+                    If CanImportTallyLedgers(strResponse, strErrStr, colDupLedgerList) = False Then
                         Me.PB2.Value = 40
                         blnImportError = True
-                        If Trim(strSkipCount) <> "" Then
-                            MessageBox.Show(strSkipCount)
+                        If Trim(strErrStr) <> "" Then
+                            MessageBox.Show(strErrStr)
                         End If
                     End If
                 Else
-                    Console.WriteLine("Error: " & strSkipCount)
+                    Console.WriteLine("Error: " & strErrStr)
                 End If
             End If
 
             Me.PB1.Value = 0
             strResponse = ""
-            strVchPayLoad = "<ENVELOPE>< HEADER >< VERSION > 1 </ VERSION >< TALLYREQUEST > Export </ TALLYREQUEST >"
-            strVchPayLoad = strVchPayLoad & "< TYPE > Data </ TYPE >< ID > List of Accounts</ ID ></ HEADER >< BODY >< DESC >< STATICVARIABLES >"
-            strVchPayLoad = strVchPayLoad & "<AccountType>Stock Items</AccountType>"
-            strVchPayLoad = strVchPayLoad & "< SVEXPORTFORMAT >$$SysName: XML </ SVEXPORTFORMAT > </ STATICVARIABLES ></ DESC > </ BODY ></ ENVELOPE > "
-            strSkipCount = ""
+            strPayLoad = "<ENVELOPE>< HEADER >< VERSION > 1 </ VERSION >< TALLYREQUEST > Export </ TALLYREQUEST >"
+            strPayLoad = strPayLoad & "< TYPE > Data </ TYPE >< ID > List of Accounts</ ID ></ HEADER >< BODY >< DESC >< STATICVARIABLES >"
+            strPayLoad = strPayLoad & "<AccountType>Stock Items</AccountType>"
+            strPayLoad = strPayLoad & "< SVEXPORTFORMAT >$$SysName: XML </ SVEXPORTFORMAT > </ STATICVARIABLES ></ DESC > </ BODY ></ ENVELOPE > "
+            strErrStr = ""
             Me.lblStatus.Text = "Fetching Item Data from Tally"
-            strResponse = Await GetTallyResponseAsync(strTallyServer, strVchPayLoad, strSkipCount)
+            strResponse = Await GetTallyResponseAsync(strTallyServer, strPayLoad, strErrStr)
             Me.PB2.Value = 50
             'Get Stock Items Data
 
@@ -1052,18 +1049,18 @@ Public Class Tally2Busy
                     strResponse = RemoveJunkChars(strResponse, 1)
                     strResponse = RemoveJunkChars(strResponse, 2)
                     strResponse = RemoveJunkChars(strResponse, 3)
-                    strSkipCount = ""
+                    strErrStr = ""
 
-                    If CanImportItemsTallyToBusy(strResponse, strSkipCount, colAccBillData) = False Then
+                    If CanImportItemsTallyToBusy(strResponse, strErrStr, colItems) = False Then
                         blnImportError = True
-                        If Trim(strSkipCount) <> "" Then
-                            MessageBox.Show(strSkipCount)
+                        If Trim(strErrStr) <> "" Then
+                            MessageBox.Show(strErrStr)
                         End If
                     End If
 
                     Me.PB2.Value = 100
                 Else
-                    Console.WriteLine("Error: " & strSkipCount)
+                    Console.WriteLine("Error: " & strErrStr)
                 End If
             End If
 
@@ -1074,13 +1071,13 @@ Public Class Tally2Busy
         m_InProcess = False
         Me.cmdPreSaveCheck.Enabled = True : Me.cmdTransfer.Enabled = True
         Me.Panel1.Enabled = True : Me.Panel2.Enabled = True
-        Return If(blnImportError = True, False, True)
+        Return Not blnImportError
 
     End Function
 
     Private Async Sub cmdPreSaveCheck_Click(sender As Object, e As EventArgs) Handles cmdPreSaveCheck.Click
         If ValidateUserInput() = False Then Exit Sub
-        Dim validate As Boolean = Await PreSaveCheck()
+        Await PreSaveCheck()
     End Sub
 
     Private Sub ShowNotice()
@@ -1125,7 +1122,6 @@ Public Class Tally2Busy
         If e.KeyCode = Keys.Escape And m_InProcess = True Then
             If MessageBox.Show("Do you stop process?", "Confirmation", MessageBoxButtons.YesNo) = vbYes Then
                 g_StopFlag = True
-                g_StopFlag = True
                 m_InProcess = False
                 ' DoEvents lets pending messages run; the transfer loops see g_StopFlag at their
                 ' next check.
@@ -1147,7 +1143,6 @@ Public Class Tally2Busy
 
     Private Sub Tally2Busy_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         g_StopFlag = True
-        g_StopFlag = True
         m_InProcess = False
         System.Windows.Forms.Application.DoEvents()
     End Sub
@@ -1158,7 +1153,6 @@ Public Class Tally2Busy
     ''' </summary>
     Private Sub Tally2Busy_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If MessageBox.Show("Do you want to close?", "Confirmation", MessageBoxButtons.YesNo) = vbYes Then
-            g_StopFlag = True
             g_StopFlag = True
             m_InProcess = False
             System.Windows.Forms.Application.DoEvents()
