@@ -65,7 +65,7 @@ Public Class frmAccGrpMap
     End Sub
     Private Function GetBusyAccGrpList() As Collection
         Dim colResult As New Collection
-        Dim colMasters = FI.GetMastersCol(1)
+        Dim colMasters = FI.GetMastersCol(AGRP_MAST)
 
         For Each strMaster As Object In colMasters
             colResult.Add(strMaster)
@@ -115,19 +115,19 @@ Public Class frmAccGrpMap
 
     Private Async Sub frmAccGrpMap_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
 
-        Dim colLedMaster As Collection
-        Dim colStockMaster As Collection
+        Dim colTallyGrps As Collection
+        Dim colBusyGrps As Collection
         Dim varValue As Object
 
-        colLedMaster = Await GetTallyAccGrpList()
-        colStockMaster = GetBusyAccGrpList()
+        colTallyGrps = Await GetTallyAccGrpList()
+        colBusyGrps = GetBusyAccGrpList()
 
         ' Fill lists
-        For Each varValue In colLedMaster
+        For Each varValue In colTallyGrps
             lstTallyGrp.Items.Add(varValue.ToString)
         Next
 
-        For Each varValue In colStockMaster
+        For Each varValue In colBusyGrps
             lstBusyGrp.Items.Add(varValue.ToString)
         Next
 
@@ -198,7 +198,6 @@ Public Class frmAccGrpMap
     Private Sub cmdUnMap_Click(sender As System.Object, e As System.EventArgs) Handles cmdUnMap.Click
         Dim tallyIdx As Integer
         Dim busyIdx As Integer
-        Dim selectedItem As ListViewItem = New ListViewItem
         Dim tallyItem As String = ""
         Dim busyItem As String = ""
 
@@ -244,7 +243,7 @@ Public Class frmAccGrpMap
 
                 ' Only the trimmed first 40 characters of the Tally name are compared. The Busy
                 ' names are compared in full.
-                strTallyGrp = Strings.Left(Trim(CStr(lstTallyGrp.Items(i))), 40)
+                strTallyGrp = Strings.Left(Trim(CStr(lstTallyGrp.Items(i))), GRP_NAME_LEN)
                 ' First try to match the names without any name-change
                 For j = 0 To lstBusyGrp.Items.Count - 1
                     If CompareStr(strTallyGrp, CStr(lstBusyGrp.Items(j)), False) = 0 Then
