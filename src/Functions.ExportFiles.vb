@@ -15,10 +15,7 @@ Partial Module Functions
             Dim sbFileData As New StringBuilder
             Dim sbHoldData As New StringBuilder
             Dim bVchStarted As Boolean = False
-            Dim bFound As Boolean
             Dim i As Integer = 0
-            Dim j As Integer
-            Dim bDuplicateVch As Boolean = False
             Dim RowNum As Integer = 0
             Dim TotalVchRows As Long = 0
             Dim bFirstVchOnly As Boolean = False
@@ -30,8 +27,8 @@ Partial Module Functions
             TotalVchRows = getTotalMasterCount(p_FilePath, "Voucher", p_PB1, p_Status, p_ErrStr)
             p_PB1.Value = 0
 
-            Dim MsgID1 As String = "<ENVELOPE><BODY><EXPORTDATA><REQUESTDATA><TALLYMESSAGE>"
-            Dim MsgID2 As String = "</TALLYMESSAGE></REQUESTDATA></EXPORTDATA></BODY></ENVELOPE>"
+            Dim strEnvelopeStart As String = "<ENVELOPE><BODY><EXPORTDATA><REQUESTDATA><TALLYMESSAGE>"
+            Dim strEnvelopeEnd As String = "</TALLYMESSAGE></REQUESTDATA></EXPORTDATA></BODY></ENVELOPE>"
 
 
             Using sr As New StreamReader(p_FilePath)
@@ -78,9 +75,9 @@ Partial Module Functions
 
                             Application.DoEvents()
                             Try
-                                ImportVouchersTallyToBusy(MsgID1 + sbHoldData.ToString + MsgID2, p_BusyPath, p_VchTypeCol, p_ChangedAccNamesCol, p_ChangedItemNamesCol, p_ErrStr, p_PB1, p_DupVchKeyCol, p_AppToAllVch, p_UserChoiceForDupVch, p_bscol, p_salePurRetEnabled, p_accVchModeWarningGiven, accVchSeriesCodeCol, p_salePurchaseOrderWarningGiven, p_mastersChecked)
-                            Catch wwwEx As Exception
-                                p_ErrStr += $"Error processing voucher batch ending at {RowNum}: {wwwEx.Message}{Environment.NewLine}"
+                                ImportVouchersTallyToBusy(strEnvelopeStart + sbHoldData.ToString + strEnvelopeEnd, p_BusyPath, p_VchTypeCol, p_ChangedAccNamesCol, p_ChangedItemNamesCol, p_ErrStr, p_PB1, p_DupVchKeyCol, p_AppToAllVch, p_UserChoiceForDupVch, p_bscol, p_salePurRetEnabled, p_accVchModeWarningGiven, accVchSeriesCodeCol, p_salePurchaseOrderWarningGiven, p_mastersChecked)
+                            Catch ex As Exception
+                                p_ErrStr += $"Error processing voucher batch ending at {RowNum}: {ex.Message}{Environment.NewLine}"
                             Finally
                                 ' Cleared in Finally so a failed batch is dropped rather than
                                 ' carried into the next one, and the 500 count restarts either
@@ -101,9 +98,9 @@ Partial Module Functions
                             p_Status.Text = "Importing Vouchers (" & RowNum & " of " & TotalVchRows & ")"
 
                             Application.DoEvents()
-                            ImportVouchersTallyToBusy(MsgID1 + sbHoldData.ToString + MsgID2, p_BusyPath, p_VchTypeCol, p_ChangedAccNamesCol, p_ChangedItemNamesCol, p_ErrStr, p_PB1, p_DupVchKeyCol, p_AppToAllVch, p_UserChoiceForDupVch, p_bscol, p_salePurRetEnabled, p_accVchModeWarningGiven, accVchSeriesCodeCol, p_salePurchaseOrderWarningGiven, p_mastersChecked)
-                        Catch wwwEx As Exception
-                            p_ErrStr += $"Error processing final voucher batch: {wwwEx.Message}{Environment.NewLine}"
+                            ImportVouchersTallyToBusy(strEnvelopeStart + sbHoldData.ToString + strEnvelopeEnd, p_BusyPath, p_VchTypeCol, p_ChangedAccNamesCol, p_ChangedItemNamesCol, p_ErrStr, p_PB1, p_DupVchKeyCol, p_AppToAllVch, p_UserChoiceForDupVch, p_bscol, p_salePurRetEnabled, p_accVchModeWarningGiven, accVchSeriesCodeCol, p_salePurchaseOrderWarningGiven, p_mastersChecked)
+                        Catch ex As Exception
+                            p_ErrStr += $"Error processing final voucher batch: {ex.Message}{Environment.NewLine}"
                         End Try
                     Finally
                         sbHoldData.Clear()
@@ -129,18 +126,17 @@ Partial Module Functions
             Dim bMastStarted As Boolean = False
             Dim bBatchByBatchImport As Boolean = Comp.BatchByBatch
             Dim bCreditLimit As Boolean = Comp.CreditLimits
-            Dim bTallyAlteredLedgers = False
-            Dim tallyAlteredLedgers As New Collection
-            Dim changedGroups = New Collection
-            Dim bRECVoucherEnabledTallyAlteredLedgers As Boolean
-            Dim bFound As Boolean
+            Dim bMultiItemAliasWarningGiven = False
+            Dim itemsCol As New Collection
+            Dim ledgersCol = New Collection
+            Dim bAltUnitWarningGiven As Boolean
+            Dim bMultiLedgerAliasWarningGiven As Boolean
             Dim i As Integer = 0
-            Dim bDuplicateMast As Boolean = False
             Dim RowNum As Integer = 0
             Dim TotalMastRows As Integer = 0
             Dim bFirstMastOnly As Boolean = False
-            Dim canImportItems As Boolean = False
-            Dim canImportLedgers As Boolean = False
+            Dim bBatchWarningGiven As Boolean = False
+            Dim bCreditLimitWarningGiven As Boolean = False
 
             p_Status.Text = "Fetching " & typeOfMaster & " details"
             Application.DoEvents()
@@ -148,9 +144,8 @@ Partial Module Functions
             TotalMastRows = getTotalMasterCount(p_FilePath, typeOfMaster, p_PB1, p_Status, p_ErrStr)
             p_PB1.Value = 0
 
-            Dim strsub1 As String = ""
-            Dim strsub2 As String = ""
-            Dim bMastEnded As Boolean = False
+            Dim strOpenTag As String = ""
+            Dim strCloseTag As String = ""
 
             Using sr As New StreamReader(p_FilePath)
                 Dim line As String = sr.ReadLine
@@ -159,31 +154,31 @@ Partial Module Functions
                     ' Text, so "item" matches nothing. With no match the markers stay empty, and
                     ' Contains("") is True for every line.
                     If typeOfMaster.Equals("Item") Then
-                        strsub1 = "<STOCKITEM"
-                        strsub2 = "</STOCKITEM>"
+                        strOpenTag = "<STOCKITEM"
+                        strCloseTag = "</STOCKITEM>"
                     ElseIf typeOfMaster.Equals("Unit") Then
-                        strsub1 = "<UNIT"
-                        strsub2 = "</UNIT>"
+                        strOpenTag = "<UNIT"
+                        strCloseTag = "</UNIT>"
 
                     ElseIf typeOfMaster.Equals("Material Center") Then
-                        strsub1 = "<GODOWN"
-                        strsub2 = "</GODOWN>"
+                        strOpenTag = "<GODOWN"
+                        strCloseTag = "</GODOWN>"
                     ElseIf typeOfMaster.Equals("Account") Then
-                        strsub1 = "<LEDGER"
-                        strsub2 = "</LEDGER>"
+                        strOpenTag = "<LEDGER"
+                        strCloseTag = "</LEDGER>"
                     ElseIf typeOfMaster.Equals("Currency") Then
-                        strsub1 = "<CURRENCY"
-                        strsub2 = "</CURRENCY>"
+                        strOpenTag = "<CURRENCY"
+                        strCloseTag = "</CURRENCY>"
                     End If
 
-                    If line.Contains(strsub1) Then
+                    If line.Contains(strOpenTag) Then
                         bMastStarted = True
                     End If
-                    If bMastStarted Then sbFileData.AppendLine(UpToClosingTag(line, strsub2))
+                    If bMastStarted Then sbFileData.AppendLine(UpToClosingTag(line, strCloseTag))
 
-                    If line.Contains(strsub2) Then
+                    If line.Contains(strCloseTag) Then
                         bMastStarted = False
-                        If line.Contains(strsub1) Then
+                        If line.Contains(strOpenTag) Then
                             bFirstMastOnly = True
                         End If
                         RowNum += 1
@@ -195,7 +190,7 @@ Partial Module Functions
                                 p_Status.Text = "Importing Item Masters(" & RowNum & " of " & TotalMastRows & ")"
 
                                 Application.DoEvents()
-                                ImportItemsTallyToBusy(sbFileData.ToString, p_BusyPath, p_ErrStr, canImportItems, bBatchByBatchImport, tallyAlteredLedgers, bTallyAlteredLedgers, bRECVoucherEnabledTallyAlteredLedgers)
+                                ImportItemsTallyToBusy(sbFileData.ToString, p_BusyPath, p_ErrStr, bBatchWarningGiven, bBatchByBatchImport, itemsCol, bMultiItemAliasWarningGiven, bAltUnitWarningGiven)
                             ElseIf typeOfMaster.Equals("Unit") And sbFileData.ToString <> "" Then
                                 p_PB1.Value = (RowNum / TotalMastRows) * 100
                                 p_Status.Text = "Importing Unit Masters(" & RowNum & " of " & TotalMastRows & ")"
@@ -213,7 +208,7 @@ Partial Module Functions
                                 p_Status.Text = "Importing Account Masters(" & RowNum & " of " & TotalMastRows & ")"
 
                                 Application.DoEvents()
-                                ImportLedgersTallyToBusy(sbFileData.ToString, p_BusyPath, accMapGrp, p_ErrStr, useMultiCurrency, bCreditLimit, canImportLedgers, changedGroups, bFound)
+                                ImportLedgersTallyToBusy(sbFileData.ToString, p_BusyPath, accMapGrp, p_ErrStr, useMultiCurrency, bCreditLimit, bCreditLimitWarningGiven, ledgersCol, bMultiLedgerAliasWarningGiven)
                             ElseIf typeOfMaster.Equals("Currency") And sbFileData.ToString <> "" Then
                                 p_PB1.Value = (RowNum / TotalMastRows) * 100
                                 p_Status.Text = "Importing Currency Masters(" & RowNum & " of " & TotalMastRows & ")"
@@ -232,10 +227,10 @@ Partial Module Functions
                                 bFirstMastOnly = False
 
                                 'Remove the first master and keep the subsequent ones
-                                line = line.Substring(line.IndexOf((strsub2)))
-                                line = line.Replace(strsub2, "")
+                                line = line.Substring(line.IndexOf((strCloseTag)))
+                                line = line.Replace(strCloseTag, "")
                                 sbFileData.AppendLine(line)
-                                bMastStarted = line.Contains(strsub1)
+                                bMastStarted = line.Contains(strOpenTag)
                             End If
                         End Try
                     End If
@@ -273,9 +268,8 @@ Partial Module Functions
 
             Dim TotalMastRows As Long = 0
             Dim bMastStarted As Boolean = False
-            Dim bSubMastStarted As Boolean = False
-            Dim strsub1 As String = ""
-            Dim strsub2 As String = ""
+            Dim strOpenTag As String = ""
+            Dim strCloseTag As String = ""
             Dim bFirstMastOnly As Boolean = False
             Dim sbCurrency As New StringBuilder
 
@@ -288,26 +282,26 @@ Partial Module Functions
                 Do While Not line Is Nothing
 
                     If typeOfMaster.Equals("Item") Then
-                        strsub1 = "<STOCKITEM"
-                        strsub2 = "</STOCKITEM>"
+                        strOpenTag = "<STOCKITEM"
+                        strCloseTag = "</STOCKITEM>"
                     ElseIf typeOfMaster.Equals("Unit") Then
-                        strsub1 = "<UNIT"
-                        strsub2 = "</UNIT>"
+                        strOpenTag = "<UNIT"
+                        strCloseTag = "</UNIT>"
                     ElseIf typeOfMaster.Equals("Material Center") Then
-                        strsub1 = "<GODOWN"
-                        strsub2 = "</GODOWN>"
+                        strOpenTag = "<GODOWN"
+                        strCloseTag = "</GODOWN>"
                     ElseIf typeOfMaster.Equals("Account") Then
-                        strsub1 = "<LEDGER"
-                        strsub2 = "</LEDGER>"
+                        strOpenTag = "<LEDGER"
+                        strCloseTag = "</LEDGER>"
                     ElseIf typeOfMaster.Equals("Voucher") Then
-                        strsub1 = "<VOUCHER"
-                        strsub2 = "</VOUCHER>"
+                        strOpenTag = "<VOUCHER"
+                        strCloseTag = "</VOUCHER>"
                     ElseIf typeOfMaster.Equals("Currency") Then
-                        strsub1 = "<CURRENCY"
-                        strsub2 = "</CURRENCY>"
+                        strOpenTag = "<CURRENCY"
+                        strCloseTag = "</CURRENCY>"
                     End If
 
-                    If line.Contains(strsub1) Then
+                    If line.Contains(strOpenTag) Then
                         bMastStarted = True
                     End If
                     If typeOfMaster.Equals("Currency") Then
@@ -315,13 +309,13 @@ Partial Module Functions
                             sbCurrency.AppendLine(line)
                         End If
                     End If
-                    If analyzeItem And bMastStarted Then sbItemData.AppendLine(UpToClosingTag(line, strsub2))
+                    If analyzeItem And bMastStarted Then sbItemData.AppendLine(UpToClosingTag(line, strCloseTag))
                     ' Requiring bMastStarted keeps a stray closing tag from being counted.
-                    If line.Contains(strsub2) And bMastStarted Then
+                    If line.Contains(strCloseTag) And bMastStarted Then
                         bMastStarted = False
-                        If line.Contains(strsub1) Then
+                        If line.Contains(strOpenTag) Then
                             bFirstMastOnly = True
-                            bMastStarted = line.Substring(line.IndexOf(strsub2)).Contains(strsub1)
+                            bMastStarted = line.Substring(line.IndexOf(strCloseTag)).Contains(strOpenTag)
                         End If
 
                         TotalMastRows += 1
@@ -354,7 +348,7 @@ Partial Module Functions
                                 sbItemData.Clear()
                                 If bFirstMastOnly Then
                                     bFirstMastOnly = False
-                                    line = line.Substring(line.IndexOf(strsub2)).Replace((strsub2), "")
+                                    line = line.Substring(line.IndexOf(strCloseTag)).Replace((strCloseTag), "")
                                     sbItemData.AppendLine(line)
                                 End If
                             End Try
