@@ -50,14 +50,14 @@ Partial Module Functions
             AccName = Trim(accStr)
             ' accStr, untrimmed and cut to 40 characters, is the saved name and the key in all
             ' collections. AccName is the full trimmed name.
-            accStr = Left(accStr, 40)
+            accStr = Left(accStr, ACC_NAME_LEN)
             Alias1 = ""
             Dim MultiAlias() As String = {}
             ' Exactly two NAME entries means one alias. These lookups need LANGUAGENAME.LIST and
             ' NAME.LIST on every ledger.
             If xLed.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").ToList.Count = 2 Then
                 Alias1 = xLed.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").Last.Value
-                Alias1 = Left(Alias1, 40)
+                Alias1 = Left(Alias1, ACC_NAME_LEN)
             End If
 
             If xLed.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").ToList.Count > 2 Then
@@ -76,7 +76,7 @@ Partial Module Functions
                 ' uncut.
                 Dim lst = xLed.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").ToList
                 Alias1 = lst(1).Value
-                Alias1 = Left(Alias1, 40)
+                Alias1 = Left(Alias1, ACC_NAME_LEN)
                 MultiAlias = lst.Skip(2).Select(Function(n) n.Value).ToArray
 
                 ''End of change - [10-Dec-19]
@@ -92,14 +92,13 @@ Partial Module Functions
                 ' and stays within 40; e.g. "Cash" with a count of 2 becomes "Ca**". AccName keeps
                 ' the full name for the log and MasterNotes.
                 accStr = Left(accStr, Len(accStr) - cntOfDupli) & StrDup(cntOfDupli, "*")
-                LogDupplicateLedgers(AccName, accStr, 2)
+                LogDupplicateLedgers(AccName, accStr, ACC_MAST)
             End If
             Dim accEmail As String = xLed.Element("EMAIL")?.Value
 
-            Dim incomeTax1 As String = xLed.Element("INCOMETAXNUMBER")?.Value
-            Dim incomeTax2 As String = xLed.Element("SALESTAXNUMBER").Value
-            Dim incomeTax3 As String = xLed.Element("VATTINNUMBER").Value
-            Dim incomeTax4 As String = xLed.Element("INCOMETAXNUMBER").Value
+            Dim salesTaxNo As String = xLed.Element("SALESTAXNUMBER").Value
+            Dim vatTinNo As String = xLed.Element("VATTINNUMBER").Value
+            Dim panNo As String = xLed.Element("INCOMETAXNUMBER").Value
             Dim ParentGrpName As String = xLed.Element("PARENT").Value
             Dim Account_CrDays As String = xLed.Element("BILLCREDITPERIOD").Value
             Dim Account_MaxCrLmtVal As String = ""
@@ -122,21 +121,19 @@ Partial Module Functions
             Dim Account_GSTNo As String = ""
 
             If Not IsNothing(xLed.Element("LEDGSTREGDETAILS.LIST")) Then
-                Dim lstt = xLed.Descendants("LEDGSTREGDETAILS.LIST")
-                Dim attgst = (From gst In lstt
+                Dim gstRegDetails = xLed.Descendants("LEDGSTREGDETAILS.LIST")
+                Dim gstins = (From gst In gstRegDetails
                               Where Not gst.Element("GSTIN") Is Nothing AndAlso
                                 Not String.IsNullOrEmpty(gst.Element("GSTIN").Value)
                               Select gst.Element("GSTIN").Value)
 
                 ' The last non-empty GSTIN among all registration entries wins.
-                If attgst.Any Then Account_GSTNo = attgst.Last
+                If gstins.Any Then Account_GSTNo = gstins.Last
                 If String.IsNullOrEmpty(Account_GSTNo) Then Account_GSTNo = ""
                 ' A 15-character GSTIN fills a missing PAN with its characters 3 to 12.
-                If Account_GSTNo.Length = 15 And incomeTax4.Length = 0 Then
-                    incomeTax4 = Account_GSTNo.Substring(2, 10)
+                If Account_GSTNo.Length = 15 And panNo.Length = 0 Then
+                    panNo = Account_GSTNo.Substring(2, 10)
                 End If
-
-                Dim placeOfSupply = xLed.Element("LEDGSTREGDETAILS.LIST").Element("PLACEOFSUPPLY")?.Value
             End If
 
             oAddr = xLed.Element("LEDMAILINGDETAILS.LIST")?.Descendants("ADDRESS")
@@ -240,9 +237,9 @@ Partial Module Functions
                             New XElement("Address4", Address4),
                             New XElement("PINCode", pincode),
                             New XElement("Email", accEmail),
-                            New XElement("TINNo", incomeTax3),
+                            New XElement("TINNo", vatTinNo),
                             New XElement("GSTNo", Account_GSTNo),
-                            New XElement("ITPAN", incomeTax4),
+                            New XElement("ITPAN", panNo),
                             New XElement("CountryName", country),
                             New XElement("StateName", state)
                         )
@@ -298,14 +295,14 @@ Partial Module Functions
                             ' months; any other text is parsed as an explicit due date.
                             If InStr(DueDate, "day") > 0 Then
                                 DueDate = Replace(DueDate, "Days", "")
-                                Dim hval1 As Integer = CInt(Val(DueDate))
-                                Dim dt1 As Date = DateAdd(DateInterval.Day, hval1, Convert.ToDateTime(BillDate))
+                                Dim intDays As Integer = CInt(Val(DueDate))
+                                Dim dt1 As Date = DateAdd(DateInterval.Day, intDays, Convert.ToDateTime(BillDate))
                                 DueDate = dt1.ToString("dd-MM-yyyy")
 
                             ElseIf InStr(DueDate, "month") > 0 Then
                                 DueDate = Replace(DueDate, "Months", "")
-                                Dim mval1 As Integer = CInt(Val(DueDate))
-                                Dim dt1 As Date = DateAdd(DateInterval.Month, mval1, Convert.ToDateTime(BillDate))
+                                Dim intMonths As Integer = CInt(Val(DueDate))
+                                Dim dt1 As Date = DateAdd(DateInterval.Month, intMonths, Convert.ToDateTime(BillDate))
                                 DueDate = dt1.ToString("dd-MM-yyyy")
                             Else
                                 Dim dt1 As Date = Convert.ToDateTime(DueDate)
@@ -313,22 +310,22 @@ Partial Module Functions
                             End If
                         End If
                         BillOpeBal = xBillAll.Element("OPENINGBALANCE").Value
-                        Dim tmpCurName As String = ""
-                        Dim tmpCurName1 As String = GetCurrencyName(BillOpeBal, tmpCurName)
-                        If tmpCurName1 = "" Then
-                            tmpCurName1 = extractCurrency(BillOpeBal, tmpCurName)
+                        Dim strTallyCurName As String = ""
+                        Dim strCurName As String = GetCurrencyName(BillOpeBal, strTallyCurName)
+                        If strCurName = "" Then
+                            strCurName = extractCurrency(BillOpeBal, strTallyCurName)
                         End If
 
                         ' A balance marked with a currency symbol or name is cut to its last
                         ' space-separated token, keeping a leading minus; e.g. "-? 1500.00" gives
                         ' "-1500.00".
-                        If InStr(BillOpeBal, "?") > 0 Or InStr(BillOpeBal, "�") > 0 Or InStr(BillOpeBal, "$") > 0 Or tmpCurName1 <> "" Then
-                            Dim hval1() As String = Split(BillOpeBal, " ")
-                            If hval1.Length > 1 Then
+                        If InStr(BillOpeBal, "?") > 0 Or InStr(BillOpeBal, "�") > 0 Or InStr(BillOpeBal, "$") > 0 Or strCurName <> "" Then
+                            Dim strParts() As String = Split(BillOpeBal, " ")
+                            If strParts.Length > 1 Then
                                 If Left(Trim(BillOpeBal), 1) = "-" Then
-                                    BillOpeBal = "-" & hval1.Last
+                                    BillOpeBal = "-" & strParts.Last
                                 Else
-                                    BillOpeBal = hval1.Last
+                                    BillOpeBal = strParts.Last
                                 End If
                             End If
                         End If
@@ -361,14 +358,14 @@ Partial Module Functions
 
             '' for taxes the tax type & related data send to busy
             If ParentGrpName = "Duties & Taxes" Or UCase(ParentGrpName).Contains("GST") Then
-                Dim taxLedName1 As String = xLed.Element("RATEOFTAXCALCULATION").Value
-                Dim taxDutyHead1 As String = ""
+                Dim strRateOfTax As String = xLed.Element("RATEOFTAXCALCULATION").Value
+                Dim strTaxColVal As String = ""
                 '' if GST Ledger name doesn't exists in the collection of taxOfGSTLedgers collection then only 
                 '' we need to create the new entry in the taxOfGSTLedgers collection with GST Ledger name
                 '' eeven if same Ledger name exists with different rate of tax then also no need to maintain 
                 '' the separate entry with that rate.
-                If CheckItemInColIfExists(m_taxOfGSTLedgers, UCase(Trim(accStr)), False, taxDutyHead1) = False Then
-                    m_taxOfGSTLedgers.Add(taxLedName1, UCase(Trim(accStr)))
+                If CheckItemInColIfExists(m_taxOfGSTLedgers, UCase(Trim(accStr)), False, strTaxColVal) = False Then
+                    m_taxOfGSTLedgers.Add(strRateOfTax, UCase(Trim(accStr)))
                 End If
                 ParentGrpName = "Duties & Taxes"
                 ' Checked in this order, so a name holding both CGST and IGST is typed CGST. A
@@ -386,18 +383,18 @@ Partial Module Functions
                 Dim gstDet = GetEarliestSpecifiedGstDetail(xLed)
                 Dim TaxCategoryTaxability As String = ""
                 Dim gstRateTax As String = ""
-                Dim tmpTaxValueCode As String = ""
+                Dim cgstRateTax As String = ""
                 If gstDet IsNot Nothing Then
                     TaxCategoryTaxability = Trim(If(gstDet.Element("TAXABILITY")?.Value, ""))
                     Dim stateWiseDet = gstDet.Element("STATEWISEDETAILS.LIST")?.Descendants("RATEDETAILS.LIST")
                     If stateWiseDet IsNot Nothing Then
                         gstRateTax = Trim(If(stateWiseDet.FirstOrDefault(Function(r) r.Element("GSTRATEDUTYHEAD")?.Value = "IGST")?.Element("GSTRATE")?.Value, ""))
-                        tmpTaxValueCode = Trim(If(stateWiseDet.FirstOrDefault(Function(r) r.Element("GSTRATEDUTYHEAD")?.Value = "CGST")?.Element("GSTRATE")?.Value, ""))
+                        cgstRateTax = Trim(If(stateWiseDet.FirstOrDefault(Function(r) r.Element("GSTRATEDUTYHEAD")?.Value = "CGST")?.Element("GSTRATE")?.Value, ""))
                     End If
-                    If tmpTaxValueCode = "" And gstRateTax <> "" Then
+                    If cgstRateTax = "" And gstRateTax <> "" Then
                         ' With no CGST rate row, CGST is taken as half the IGST rate; e.g. IGST 18
                         ' gives 9.
-                        tmpTaxValueCode = text2Dbl(gstRateTax) / 2
+                        cgstRateTax = text2Dbl(gstRateTax) / 2
                     End If
                 End If
 
@@ -449,11 +446,11 @@ Partial Module Functions
             ' elsewhere, back into a bare & before RemoveJunkChars and the save.
             strXML = Replace(strXML, "&amp;", "&")
 
-            strXML = RemoveJunkChars(strXML, 6)
+            strXML = RemoveJunkChars(strXML, JunkCharType.AccountName)
 
             ' The save result is only handled at the end of the loop body, so the goods item below
             ' is created whether or not this account saved.
-            bStatus = FI.SaveMasterFromXML(2, strXML, retBlnStr)
+            bStatus = FI.SaveMasterFromXML(ACC_MAST, strXML, retBlnStr)
 
             Dim RootGroup As String = ResolveRootStandardGroup(xLed.Element("PARENT").Value)
             Dim OrigParentGrpName As String = xLed.Element("PARENT").Value
@@ -466,25 +463,25 @@ Partial Module Functions
                 If rateDetails.Where(Function(rate) rate.Element("GSTRATEDUTYHEAD")?.Value = "IGST").FirstOrDefault() IsNot Nothing Then
                     Dim gstDet = GetEarliestSpecifiedGstDetail(xLed)
                     Dim gstRateTax As String = ""
-                    Dim tmpTaxValueCode As String = ""
+                    Dim cgstRateTax As String = ""
                     Dim TaxCategoryTaxability As String = ""
                     If gstDet IsNot Nothing Then
                         TaxCategoryTaxability = Trim(If(gstDet.Element("TAXABILITY")?.Value, ""))
                         Dim stateWiseDet = gstDet.Element("STATEWISEDETAILS.LIST")?.Descendants("RATEDETAILS.LIST")
                         If stateWiseDet IsNot Nothing Then
                             gstRateTax = Trim(If(stateWiseDet.FirstOrDefault(Function(r) r.Element("GSTRATEDUTYHEAD")?.Value = "IGST")?.Element("GSTRATE")?.Value, ""))
-                            tmpTaxValueCode = Trim(If(stateWiseDet.FirstOrDefault(Function(r) r.Element("GSTRATEDUTYHEAD")?.Value = "CGST")?.Element("GSTRATE")?.Value, ""))
+                            cgstRateTax = Trim(If(stateWiseDet.FirstOrDefault(Function(r) r.Element("GSTRATEDUTYHEAD")?.Value = "CGST")?.Element("GSTRATE")?.Value, ""))
                         End If
                     End If
-                    If tmpTaxValueCode = "" And gstRateTax <> "" Then
-                        tmpTaxValueCode = text2Dbl(gstRateTax) / 2
+                    If cgstRateTax = "" And gstRateTax <> "" Then
+                        cgstRateTax = text2Dbl(gstRateTax) / 2
                     End If
 
                     Dim Acc_Hsn As String = GetLedgerHsnCode(xLed)
                     Dim itemColVal As String = ""
                     If CheckItemInColIfExists(m_ledgerItemNameCol, accStr, False, itemColVal) = False Then m_ledgerItemNameCol.Add(accStr, accStr)
 
-                    saveItemsFromLedger(accStr, OrigParentGrpName, Acc_Hsn, gstRateTax, tmpTaxValueCode, TaxCategoryTaxability, p_ErrStr, p_BusyPath)
+                    saveItemsFromLedger(accStr, OrigParentGrpName, Acc_Hsn, gstRateTax, cgstRateTax, TaxCategoryTaxability, p_ErrStr, p_BusyPath)
                 End If
             End If
 
