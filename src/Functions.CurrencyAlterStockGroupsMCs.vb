@@ -311,7 +311,7 @@ Partial Module Functions
         Dim v_Nodes         As System.Collections.Generic.IEnumerable(Of XElement)
         Dim v_Count         As Long
         Dim v_Idx           As Long = 0
-        Dim v_Response      As String = ""
+        Dim v_BusyXml      As String = ""
         Dim v_XmlDoc As XDocument
 
         ' Parse Tally XML
@@ -322,17 +322,15 @@ Partial Module Functions
         ' With no STOCKGROUP nodes the loop never runs, so the division below never sees a zero
         ' count.
         v_Count = v_Nodes.LongCount()
-        For Each product In v_Nodes
+        For Each stockGroup In v_Nodes
             If g_StopFlag Then Exit For
             v_Idx = v_Idx + 1
             ' Progress is a percentage, e.g. node 1 of 3 gives 33.
             p_PB1.Value = CInt(v_Idx / v_Count * 100)
-            Dim pName As String = product.Attribute("NAME")?.Value
-            Dim pResName As String = product.Attribute("RESERVEDNAME")?.Value
-            Dim pOriginalName As String = product.Element("ORIGINALNAME")?.Value
+            Dim pName As String = stockGroup.Attribute("NAME")?.Value
             ' Every STOCKGROUP must have a PARENT element, since its value is read without a null
             ' check.
-            Dim pParent As String = product.Element("PARENT").Value
+            Dim pParent As String = stockGroup.Element("PARENT").Value
 
             ' Create a new XDocument for the Busy XML-format
             Dim busyDoc = New XDocument(New XElement("ItemGroup", _
@@ -347,8 +345,8 @@ Partial Module Functions
                 busyDoc.Element("ItemGroup").Add(New XElement("PrimaryGroup", True))
             End If
 
-            v_Response = busyDoc.ToString
-            If FI.SaveMasterFromXML(5, v_Response, v_ErrorMsg) = False Then
+            v_BusyXml = busyDoc.ToString
+            If FI.SaveMasterFromXML(IGRP_MAST, v_BusyXml, v_ErrorMsg) = False Then
                 ' p_ErrStr is overwritten, so only the last failed group's message survives.
                 p_ErrStr = v_ErrorMsg
             End If
@@ -358,7 +356,6 @@ Partial Module Functions
 
     Public Sub ImportMaterialCentreTallyToBusy(ByVal p_TallyXML As String, ByVal p_BusyPath As String, ByRef p_ErrStr As String)
         Dim v_ErrorMsg      As String = ""
-        Dim v_Response      As String = ""
         Dim v_Nodes         As System.Collections.Generic.IEnumerable(Of XElement)
         Dim v_Count         As Long
         Dim v_Idx           As Long = 0
@@ -385,8 +382,6 @@ Partial Module Functions
             ' Keeps the form responsive between saves, so g_StopFlag can change during the loop.
             Application.DoEvents()
             Dim pName As String = MaterialCenter.Attribute("NAME")?.Value
-            Dim pResName As String = MaterialCenter.Attribute("RESERVEDNAME")?.Value
-            Dim pOriginalName As String = MaterialCenter.Element("ORIGINALNAME")?.Value
             Dim pParent As String = MaterialCenter.Element("PARENT").Value
 
             ' Create the Busy-format [MaterialCentre] XML
@@ -407,7 +402,7 @@ Partial Module Functions
             ' Cleared so a message from EnableMultiGodown or the previous save is not reported
             ' again.
             v_ErrorMsg = ""    'LateBinding
-            If FI.SaveMasterFromXML(11, busyDoc, v_ErrorMsg) = False Then
+            If FI.SaveMasterFromXML(MC_MAST, busyDoc, v_ErrorMsg) = False Then
                 v_ErrorMsg = "MC Name : " & pName & " - " & v_ErrorMsg
                 ' Failures are appended to p_ErrStr and also written to the log under p_BusyPath.
                 p_ErrStr &= v_ErrorMsg

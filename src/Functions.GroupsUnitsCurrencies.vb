@@ -36,7 +36,6 @@ Partial Module Functions
             ' Nodes whose value is "0", and nodes with fewer than two child elements, are skipped.
             If groupXMLnode.Value <> "0" And groupXMLnode.Elements.Count > 1 Then
                 Dim groupName = groupXMLnode.Attribute("NAME")?.Value
-                Dim reservedName = groupXMLnode.Attribute("RESERVEDNAME")?.Value
                 Dim parentGrpName = groupXMLnode.Element("PARENT")?.Value
                 Dim parent As String = groupXMLnode.Element("PARENT")?.Value
 
@@ -57,11 +56,11 @@ Partial Module Functions
                 ' Names are cut to 40 characters. The parent is cut the same way below, so a
                 ' 45-character group and a child that names it as parent still agree on the same
                 ' first 40 characters.
-                changedName = Left(changedName, 40)
+                changedName = Left(changedName, GRP_NAME_LEN)
 
                 If Trim(parentGrpName) <> "" Then
                     parentGrpName = GetChangedName(p_AccGrpMap, parentGrpName, False)
-                    parentGrpName = Left(parentGrpName, 40)
+                    parentGrpName = Left(parentGrpName, GRP_NAME_LEN)
                 End If
 
                 ' A group mapped to a changed name is never sent from here.
@@ -126,7 +125,6 @@ Partial Module Functions
             Application.DoEvents()
 
             Dim unitName = UnitXMLnode.Attribute("NAME")?.Value
-            Dim reservedName = UnitXMLnode.Attribute("RESERVEDNAME")?.Value
 
             Dim originalName = UnitXMLnode.Element("ORIGINALNAME")?.Value
 
