@@ -17,12 +17,10 @@ Partial Module Functions
         Try
             Dim items = XDocument.Parse(p_TallyXML).Descendants("STOCKITEM")
 
-            Dim count As Long = items.LongCount()
-            Dim i As Long = 0
             Dim itemXML As String = ""
-            Dim enableMulticomponentAtItemLevel As Boolean = False
+            Dim isMCAtItemLevelEnabled As Boolean = False
             Dim enableMultiPriceList As Boolean = Comp.MultiplePriceList
-            Dim enableMCPerItemAlias As Boolean = Comp.MultipleItemAlias
+            Dim isMultiItemAliasOn As Boolean = Comp.MultipleItemAlias
             Dim allowAltUnit As Boolean = Comp.AlternateUnit
             For Each item In items
                 ' The stop flag is checked only between items, so an item already started is
@@ -47,8 +45,6 @@ Partial Module Functions
                 Dim hasMfgDate As Boolean
                 Dim conFacType As String
 
-                i += 1
-
                 ' Keeps the form responsive so the stop flag can be set during a long import.
                 Application.DoEvents()
 
@@ -56,7 +52,7 @@ Partial Module Functions
                 ' is cut to 40 characters but not trimmed.
                 Dim newName As String = item.Attribute("NAME")?.Value
                 itemName = Trim(newName)
-                newName = Left$(newName, 40)
+                newName = Left$(newName, ITEM_NAME_LEN)
                 itemAlias = ""
                 multipleItemAliases = {}
 
@@ -65,13 +61,13 @@ Partial Module Functions
                 ' alias, capped at 40 characters.
                 If item.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").ToList.Count = 2 Then
                     itemAlias = item.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").Last.Value
-                    itemAlias = Left$(itemAlias, 40)
+                    itemAlias = Left$(itemAlias, ITEM_NAME_LEN)
                 End If
 
                 ' With more than two names, the second is the alias and the rest become extra
                 ' aliases. A, B, C, D gives alias B and extras C and D.
                 If item.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").ToList.Count > 2 Then
-                    If (Not enableMultiItemAlias) And (Not enableMCPerItemAlias) Then
+                    If (Not enableMultiItemAlias) And (Not isMultiItemAliasOn) Then
                         MsgBox("Kindly Enable Multiple Item Alias feature in Inventory Configuration in Busy", MsgBoxStyle.Information, "Feature Alert")
                         ' Setting the ByRef flag keeps the prompt from repeating for later items
                         ' and later calls.
@@ -80,7 +76,7 @@ Partial Module Functions
                     'For extra alias of old flow, fetch from stock item
                     Dim tempList = item.Element("LANGUAGENAME.LIST").Element("NAME.LIST").Descendants("NAME").ToList
                     itemAlias = tempList.Item(1).Value
-                    itemAlias = Left$(itemAlias, 40)
+                    itemAlias = Left$(itemAlias, ITEM_NAME_LEN)
 
                     multipleItemAliases = tempList.Skip(2).Select(Function(n) n.Value).ToArray()
                 End If
@@ -107,9 +103,8 @@ Partial Module Functions
                     ' Trailing characters are overwritten rather than appended to, so the length
                     ' and the 40-character cap hold. With dupCount = 2, "Bolt" becomes "Bo**".
                     newName = Left(newName, Len(newName) - dupCount) & StrDup(dupCount, "*")
-                    LogDupplicateLedgers(itemName, newName, 6)
+                    LogDupplicateLedgers(itemName, newName, ITEM_MAST)
                 End If
-                Dim reservedName = item.Attribute("RESERVEDNAME")?.Value
                 parentGroup = item.Element("PARENT").Value
                 Dim category As String = item.Element("CATEGORY").Value
                 mainUnit = item.Element("BASEUNITS").Value
@@ -143,11 +138,11 @@ Partial Module Functions
                 Dim purchasePrice = ""
                 Dim salesPrice = ""
                 ' The last non-empty standard price RATE feeds SalePrice.
-                Dim mrpPrice = item.Descendants("STANDARDPRICELIST.LIST").
+                Dim salesPriceList = item.Descendants("STANDARDPRICELIST.LIST").
                     Where(Function(e) e.Element("RATE") IsNot Nothing AndAlso Not String.IsNullOrEmpty(e.Element("RATE").Value)).
                     Select(Function(e) e.Element("RATE").Value)
-                If mrpPrice.Any() Then
-                    salesPrice = mrpPrice.Last
+                If salesPriceList.Any() Then
+                    salesPrice = salesPriceList.Last
                     salesPrice = salesPrice.Replace($"/{mainUnit}", "")
                 End If
 
@@ -164,9 +159,9 @@ Partial Module Functions
                 Dim MCNamesList = item.Descendants("BATCHALLOCATIONS.LIST").Descendants("GODOWNNAME").Select(Function(x) x.Value).ToArray
                 ' The local flag is reset on each call, so multi-location at item level is enabled
                 ' at most once per call. It is enabled only when batch godowns differ.
-                If MCNamesList.Length > 1 And Not enableMulticomponentAtItemLevel And Not ArrHasUniformElements(MCNamesList) Then
+                If MCNamesList.Length > 1 And Not isMCAtItemLevelEnabled And Not ArrHasUniformElements(MCNamesList) Then
                     EnableMCAtItemLevel(p_ErrStr)
-                    enableMulticomponentAtItemLevel = True
+                    isMCAtItemLevelEnabled = True
                 End If
 
                 'For Bill Of Material In Stock Item
@@ -212,7 +207,7 @@ Partial Module Functions
                         For x = 0 To ItemNames.Length - 1
                             If Trim(typeOfItem(x)) = "Component" Then
                                 rawMaterialXML = rawMaterialXML & "<ItemDetails>"
-                                rawMaterialXML = rawMaterialXML & "<Item>" & ReplaceStr(Left(ItemNames(x), 40), "<", "&lt;") & "</Item>"
+                                rawMaterialXML = rawMaterialXML & "<Item>" & ReplaceStr(Left(ItemNames(x), ITEM_NAME_LEN), "<", "&lt;") & "</Item>"
                                 rawMaterialXML = rawMaterialXML & "<ItemType>2</ItemType>"
                                 ItemQuantity(x) = Trim(ItemQuantity(x))
                                 ' "10 Kg" gives unit "Kg" and quantity "10", split at the first
@@ -236,7 +231,7 @@ Partial Module Functions
                         For x = 0 To ItemNames.Length - 1
                             If Not Trim(typeOfItem(x)) = "Component" Then
                                 rawMaterialXML = rawMaterialXML & "<ItemDetails>"
-                                rawMaterialXML = rawMaterialXML & "<Item>" & ReplaceStr(Left(ItemNames(x), 40), "<", "&lt;") & "</Item>"
+                                rawMaterialXML = rawMaterialXML & "<Item>" & ReplaceStr(Left(ItemNames(x), ITEM_NAME_LEN), "<", "&lt;") & "</Item>"
                                 rawMaterialXML = rawMaterialXML & "<ItemType>3</ItemType>"
                                 ItemQuantity(x) = Trim(ItemQuantity(x))
                                 Dim unit = Mid(ItemQuantity(x), InStr(ItemQuantity(x) & " ", " "))
@@ -255,7 +250,7 @@ Partial Module Functions
                         rawMaterialXML = RemoveJunkChars(rawMaterialXML, 6)
                         ' Each bill of material is saved before the item itself. A failed save is
                         ' recorded and the remaining lists still run.
-                        If Not CBool(FI.SaveMasterFromXML(15, rawMaterialXML, errMessage)) Then
+                        If Not CBool(FI.SaveMasterFromXML(BOM_MAST, rawMaterialXML, errMessage)) Then
                             errMessage = "Bill Of Material : " & multiComponentListName & " - " & errMessage
                             p_ErrStr = p_ErrStr & errMessage
                             LogError(p_BusyPath, errMessage)
@@ -491,16 +486,14 @@ Partial Module Functions
                     End If
                 End If
 
-                Dim MCStockNamesList = MCNamesList
-
                 itemXML = itemXML & "<OPStockDetails>"
 
-                For j = 0 To MCStockNamesList.Length - 1
+                For j = 0 To MCNamesList.Length - 1
 
                     Dim mcName As String
                     itemXML = itemXML & "<OPMCStockDetail>"
                     itemXML = itemXML & "<SrNo>" & j + 1 & "</SrNo>"
-                    mcName = MCStockNamesList(j)
+                    mcName = MCNamesList(j)
                     ' Only the MCName tag is renamed from "Main Location" to "Main Store".
                     If CompareStr(mcName, "Main Location", False) = 0 Then mcName = "Main Store"
                     itemXML = itemXML & "<MCName>" & mcName & "</MCName>"
@@ -515,8 +508,8 @@ Partial Module Functions
                         ' mcName is reset to the export's own godown name because the batch
                         ' filters below match on GODOWNNAME. The "Main Store" rename above applies
                         ' only to the MCName tag.
-                        mcName = MCStockNamesList(j)
-                        Dim batchNamesTemp As String()
+                        mcName = MCNamesList(j)
+                        Dim batchNames As String()
                         Dim batchMFD As String()
                         Dim batchExpiry As String()
                         Dim batchRate As String()
@@ -524,8 +517,8 @@ Partial Module Functions
                         If Not item.Descendants("BATCHALLOCATIONS.LIST").Descendants("BATCHNAME") Is Nothing Then
                             ' Each array is filtered by the same godown and uses
                             ' FirstOrDefault()?.Value. A batch lacking an element therefore gives
-                            ' Nothing, and every array stays index-aligned with batchNamesTemp.
-                            batchNamesTemp = item.Descendants("BATCHALLOCATIONS.LIST").
+                            ' Nothing, and every array stays index-aligned with batchNames.
+                            batchNames = item.Descendants("BATCHALLOCATIONS.LIST").
                                 Where(Function(batch) batch.Element("GODOWNNAME")?.Value = mcName).
                                 Select(Function(x) x.Descendants("BATCHNAME").FirstOrDefault()?.Value).ToArray()
                         End If
@@ -554,10 +547,10 @@ Partial Module Functions
                                 Select(Function(x) x.Descendants("OPENINGBALANCE").FirstOrDefault()?.Value).ToArray()
                         End If
 
-                        For y = 0 To batchNamesTemp.Length - 1
+                        For y = 0 To batchNames.Length - 1
                             itemXML = itemXML & "<BatchReference>"
                             itemXML = itemXML & "<SrNo>" & y + 1 & "</SrNo>"
-                            itemXML = itemXML & "<BatchNo>" & batchNamesTemp(y) & "</BatchNo>"
+                            itemXML = itemXML & "<BatchNo>" & batchNames(y) & "</BatchNo>"
                             ' An EXPIRYPERIOD that is not itself a date is computed from the
                             ' batch's manufacturing date.
                             If Not y = batchExpiry.Length Then
@@ -651,8 +644,8 @@ Partial Module Functions
                     'Part of the changes for Bug-18667- Item with ZERO % tax rate.
                     'If any dedicated tax category not created in busy; default 
                     'creating that tax category master.
-                    If Not FI.MasterNameExist(CStr(Trim(taxRateLocal) & "%"), TAX_CATEGORY_MAST) Then
-                        CreateTaxCategoryMast(CStr(Trim(taxRateLocal) & "%"), text2Dbl(Trim(taxRateLocal)), p_BusyPath, errMessage)
+                    If Not FI.MasterNameExist(Trim(taxRateLocal) & "%", TAX_CATEGORY_MAST) Then
+                        CreateTaxCategoryMast(Trim(taxRateLocal) & "%", text2Dbl(Trim(taxRateLocal)), p_BusyPath, errMessage)
                     End If
                     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
@@ -674,7 +667,7 @@ Partial Module Functions
                 errMessage = ""
 
                 ' A failed item save is appended and logged, and the next item still runs.
-                If Not CBool(FI.SaveMasterFromXML(6, itemXML, errMessage)) Then
+                If Not CBool(FI.SaveMasterFromXML(ITEM_MAST, itemXML, errMessage)) Then
                     errMessage = "Item Name :  " & itemName & " - " & errMessage
                     p_ErrStr = p_ErrStr & errMessage
                     LogError(p_BusyPath, errMessage)
