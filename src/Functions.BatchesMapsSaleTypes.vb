@@ -10,17 +10,16 @@ Partial Module Functions
 
     Private Function GetBatchXML(p_Element As Object, p_VchDate As String, p_VchType As Integer,
                                  p_VchCode As Long, p_ItemName As String, p_ItemSrNo As Integer) As String
-        Dim Ser As Integer = 0
-        Dim TStr As String = ""
-        Dim ItemName As String = ""
+        Dim intSrNo As Integer = 0
+        Dim strBatchXML As String = ""
         Dim ItemCode As String = ""
         Dim ListElem = p_Element.Descendants("BATCHALLOCATIONS.LIST")
         For Each subElem In ListElem
             If subElem.value <> "" Then
-                ' Only non-empty entries advance Ser, so SrNo runs 1, 2, 3 without gaps over the
+                ' Only non-empty entries advance intSrNo, so SrNo runs 1, 2, 3 without gaps over the
                 ' batches actually written.
                 If CompareStr(subElem.Value, "", False) <> 0 Then
-                    Ser = Ser + 1
+                    intSrNo = intSrNo + 1
                     ' BATCHNAME, MFDON, EXPIRYPERIOD, GODOWNNAME and BILLEDQTY are read without a
                     ' null check, so every non-empty batch entry must contain all of them.
                     Dim Bname As String = Trim(subElem.Element("BATCHNAME").Value)
@@ -40,7 +39,6 @@ Partial Module Functions
                         If strQty = "" Or strQty = "0" Then
                             BilledQty = 0
                         Else
-                            Dim Unit As String = Trim(Mid(strQty, InStr(strQty & " ", " ")))
                             ' The number is the text before the first space, so "12.5 Nos" yields
                             ' "12.5", and a bare "12" yields "12".
                             strQty = Trim(Mid(strQty, 1, InStr(strQty & " ", " ")))
@@ -53,7 +51,6 @@ Partial Module Functions
                         If strQty = "" Or strQty = "0" Then
                             BilledQtyAlt = 0
                         Else
-                            Dim Unit As String = Trim(Mid(strQty, InStr(strQty & " ", " ")))
                             strQty = Trim(Mid(strQty, 1, InStr(strQty & " ", " ")))
                             BilledQtyAlt = Convert.ToDouble(strQty)
                         End If
@@ -61,36 +58,36 @@ Partial Module Functions
 
                     Dim AmtMain As Double = 0
                     Dim AmtAlt As Double = 0
-                    TStr += "<BatchDetails>"
-                    TStr += "<Date>" & p_VchDate & "</Date>"
-                    TStr += "<VchType>" & p_VchType & "</VchType>"
-                    TStr += "<VchCode>" & p_VchCode & "</VchCode>"
-                    TStr += "<ItemCode>" & ItemCode & "</ItemCode>"
-                    TStr += "<MCCode>" & GodownCode & "</MCCode>"
-                    TStr += "<SrNo>" & Ser & "</SrNo>"
-                    TStr += "<BatchNo>" & System.Security.SecurityElement.Escape(Bname) & "</BatchNo>"
-                    TStr += "<ExpiryDate>" & System.Security.SecurityElement.Escape(ExpDate) & "</ExpiryDate>"
-                    TStr += "<Qty>" & BilledQty & "</Qty>"
-                    TStr += "<QtyAltUnit>" & BilledQtyAlt & "</QtyAltUnit>"
-                    TStr += "<MainUnitPrice>" & AmtMain & "</MainUnitPrice>"
-                    TStr += "<AltUnitPrice>" & AmtAlt & "</AltUnitPrice>"
-                    TStr += "<ItemSrNo>" & p_ItemSrNo & "</ItemSrNo>"
-                    TStr += "<MfgDate>" & System.Security.SecurityElement.Escape(mfgdate) & "</MfgDate>"
-                    TStr += "</BatchDetails>"
+                    strBatchXML += "<BatchDetails>"
+                    strBatchXML += "<Date>" & p_VchDate & "</Date>"
+                    strBatchXML += "<VchType>" & p_VchType & "</VchType>"
+                    strBatchXML += "<VchCode>" & p_VchCode & "</VchCode>"
+                    strBatchXML += "<ItemCode>" & ItemCode & "</ItemCode>"
+                    strBatchXML += "<MCCode>" & GodownCode & "</MCCode>"
+                    strBatchXML += "<SrNo>" & intSrNo & "</SrNo>"
+                    strBatchXML += "<BatchNo>" & System.Security.SecurityElement.Escape(Bname) & "</BatchNo>"
+                    strBatchXML += "<ExpiryDate>" & System.Security.SecurityElement.Escape(ExpDate) & "</ExpiryDate>"
+                    strBatchXML += "<Qty>" & BilledQty & "</Qty>"
+                    strBatchXML += "<QtyAltUnit>" & BilledQtyAlt & "</QtyAltUnit>"
+                    strBatchXML += "<MainUnitPrice>" & AmtMain & "</MainUnitPrice>"
+                    strBatchXML += "<AltUnitPrice>" & AmtAlt & "</AltUnitPrice>"
+                    strBatchXML += "<ItemSrNo>" & p_ItemSrNo & "</ItemSrNo>"
+                    strBatchXML += "<MfgDate>" & System.Security.SecurityElement.Escape(mfgdate) & "</MfgDate>"
+                    strBatchXML += "</BatchDetails>"
                 End If
             End If
         Next
-        Return TStr
+        Return strBatchXML
     End Function
 
     Public Function GetDupLedgersListFromLog(p_MasterType As Integer) As Collection
         Dim LogFileName As String
         LogFileName = Path.GetDirectoryName(Application.ExecutablePath)
-        ' Any master type other than 2 or 6 leaves only the folder path here, which File.Exists
+        ' Any master type other than ACC_MAST or ITEM_MAST leaves only the folder path here, which File.Exists
         ' reports as missing, so the result is an empty collection.
-        If p_MasterType = 2 Then
+        If p_MasterType = ACC_MAST Then
             LogFileName += IIf(Right(Trim(LogFileName), 1) <> "\", "\", "") & "Tally2BusyDupLedlog.txt"
-        ElseIf p_MasterType = 6 Then
+        ElseIf p_MasterType = ITEM_MAST Then
             LogFileName += IIf(Right(Trim(LogFileName), 1) <> "\", "\", "") & "Tally2BusyDupItemlog.txt"
         End If
         Dim Col As New Collection
@@ -206,22 +203,21 @@ Partial Module Functions
 
     Public Sub CreateSTPT(p_BusyPath As String, ByRef p_ErrStr As String,
                           ByRef p_PB1 As ProgressBar, ByRef p_Status As Label)
-        Dim TStr As String
-        Dim LogFilePath As String = ""
+        Dim strErrMsg As String = ""
         Dim strXML As String =
             "<BusyData><SaleTypes><SaleType><Code>1221</Code><Name>Local-MultiRate Consolidated</Name><tmpStamp>3</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><VATGSTType>1</VATGSTType><SaleAccount>Sales</SaleAccount><ServiceAccName>Sales</ServiceAccName><InputTaxCredit>True</InputTaxCredit><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>1221</tmpCode><tmpSalePurcAccCode>4</tmpSalePurcAccCode><tmpServiceAccCode>4</tmpServiceAccCode><SingleBSForMultiRate>True</SingleBSForMultiRate><MasterType>13</MasterType></SaleType><SaleType><Code>1232</Code><Name>Central-MultiRate Consolidated</Name><tmpStamp>3</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><VATGSTType>1</VATGSTType><SaleAccount>Sales</SaleAccount><ServiceAccName>Sales</ServiceAccName><Type>1</Type><InputTaxCredit>True</InputTaxCredit><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>1232</tmpCode><tmpSalePurcAccCode>4</tmpSalePurcAccCode><tmpServiceAccCode>4</tmpServiceAccCode><SingleBSForMultiRate>True</SingleBSForMultiRate><MasterType>13</MasterType></SaleType></SaleTypes><PurchaseTypes><PurchaseType><Code>1244</Code><Name>Local-MultiRate Consolidated</Name><tmpStamp>2</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><VATGSTType>1</VATGSTType><PurchaseAccount>Purchase</PurchaseAccount><ServiceAccName>Purchase</ServiceAccName><InputTaxCredit>True</InputTaxCredit><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>1244</tmpCode><tmpSalePurcAccCode>5</tmpSalePurcAccCode><tmpServiceAccCode>5</tmpServiceAccCode><SingleBSForMultiRate>True</SingleBSForMultiRate><MasterType>14</MasterType></PurchaseType><PurchaseType><Code>1254</Code><Name>Central-MultiRate Consolidated</Name><tmpStamp>4</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><VATGSTType>1</VATGSTType><PurchaseAccount>Purchase</PurchaseAccount><ServiceAccName>Purchase</ServiceAccName><Type>1</Type><InputTaxCredit>True</InputTaxCredit><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>1254</tmpCode><tmpSalePurcAccCode>5</tmpSalePurcAccCode><tmpServiceAccCode>5</tmpServiceAccCode><SingleBSForMultiRate>True</SingleBSForMultiRate><MasterType>14</MasterType></PurchaseType></PurchaseTypes></BusyData>"
         g_CompConfig = GetCompConfig()
-        ' Country 5 replaces the whole default set with the VAT variants, so the two sets are
+        ' Sri Lanka replaces the whole default set with the VAT variants, so the two sets are
         ' never saved together.
-        If g_CompConfig.Country = 5 Then
+        If g_CompConfig.Country = COUNTRY_SRILANKA Then
             strXML =
             "<BusyData><SaleTypes><SaleType><Code>1175</Code><Name>VAT/MultiRate (R)</Name><tmpStamp>1</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><SaleAccount>Sales</SaleAccount><ServiceAccName>Sales</ServiceAccName><InputTaxCredit>True</InputTaxCredit><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>1175</tmpCode><tmpSalePurcAccCode>4</tmpSalePurcAccCode><tmpServiceAccCode>4</tmpServiceAccCode><MasterType>13</MasterType></SaleType><SaleType><Code>1175</Code><Name>VAT/MultiRate (T)</Name><tmpStamp>2</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><SaleAccount>Sales</SaleAccount><ServiceAccName>Sales</ServiceAccName><Type>1</Type><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>1175</tmpCode><tmpSalePurcAccCode>4</tmpSalePurcAccCode><tmpServiceAccCode>4</tmpServiceAccCode><MasterType>13</MasterType></SaleType></SaleTypes><PurchaseTypes><PurchaseType><Code>40000</Code><Name>VAT/MultiRate (R)</Name><tmpStamp>2</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><PurchaseAccount>Purchase</PurchaseAccount><ServiceAccName>Purchase</ServiceAccName><InputTaxCredit>True</InputTaxCredit><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>40000</tmpCode><tmpSalePurcAccCode>5</tmpSalePurcAccCode><tmpServiceAccCode>5</tmpServiceAccCode><MasterType>14</MasterType></PurchaseType><PurchaseType><Code>40000</Code><Name>VAT/MultiRate (T)</Name><tmpStamp>4</tmpStamp><Taxable>True</Taxable><tmpTaxAppliedThroughBS>True</tmpTaxAppliedThroughBS><tmpMultiTaxThroughBS>True</tmpMultiTaxThroughBS><tmpTaxType>3</tmpTaxType><PurchaseAccount>Purchase</PurchaseAccount><ServiceAccName>Purchase</ServiceAccName><Type>1</Type><PercentOfAmount>100</PercentOfAmount><VRCNum>&lt;&lt; According to 'Taxation Type' &gt;&gt;</VRCNum><tmpCode>40000</tmpCode><tmpSalePurcAccCode>5</tmpSalePurcAccCode><tmpServiceAccCode>5</tmpServiceAccCode><MasterType>14</MasterType></PurchaseType></PurchaseTypes></BusyData>"
         End If
 
         Dim XML As XDocument = XDocument.Parse(strXML)
         Dim ListElem = XML.Descendants("SaleType")
-        Dim strLedger As String = ""
-        Dim x As String
+        Dim strTypeXML As String = ""
+        Dim strName As String
         For Each subElem In ListElem
             ' Exit For only ends the sale loop; the purchase loop then sees the same flag on its
             ' first record and leaves the Sub, so no purchase types are saved either.
@@ -230,14 +226,14 @@ Partial Module Functions
             End If
             ' DoEvents lets the form repaint and process a stop request between saves.
             Application.DoEvents()
-            x = subElem.Element("Name")?.Value
-            strLedger = subElem.ToString()
-            ' Master type 13 matches the MasterType element in every SaleType, and 14 below
-            ' matches every PurchaseType; keep both in step if the XML changes.
-            If FI.SaveMasterFromXML(13, strLedger, LogFilePath) = False Then
-                LogFilePath = "ST Name : " & x & " - " & LogFilePath
-                p_ErrStr += LogFilePath
-                LogError(p_BusyPath, LogFilePath)
+            strName = subElem.Element("Name")?.Value
+            strTypeXML = subElem.ToString()
+            ' ST_MAST (13) matches the MasterType element in every SaleType, and PT_MAST (14)
+            ' below matches every PurchaseType; keep both in step if the XML changes.
+            If FI.SaveMasterFromXML(ST_MAST, strTypeXML, strErrMsg) = False Then
+                strErrMsg = "ST Name : " & strName & " - " & strErrMsg
+                p_ErrStr += strErrMsg
+                LogError(p_BusyPath, strErrMsg)
             End If
         Next
 
@@ -245,12 +241,12 @@ Partial Module Functions
         For Each subElem In ListElem
             If g_StopFlag = True Then Exit Sub
             Application.DoEvents()
-            x = subElem.Element("Name")?.Value
-            strLedger = subElem.ToString()
-            If FI.SaveMasterFromXML(14, strLedger, LogFilePath) = False Then
-                LogFilePath = "PT Name : " & x & " - " & LogFilePath
-                p_ErrStr += LogFilePath
-                LogError(p_BusyPath, LogFilePath)
+            strName = subElem.Element("Name")?.Value
+            strTypeXML = subElem.ToString()
+            If FI.SaveMasterFromXML(PT_MAST, strTypeXML, strErrMsg) = False Then
+                strErrMsg = "PT Name : " & strName & " - " & strErrMsg
+                p_ErrStr += strErrMsg
+                LogError(p_BusyPath, strErrMsg)
             End If
         Next
     End Sub
@@ -280,30 +276,26 @@ Partial Module Functions
             p_TallyXML = " "
             Dim ListElem = XML.Descendants("LEDGER")
 
-            Dim ElementCount As Long = ListElem.LongCount
-            Dim CountDown As Long = 0
             For Each subElem In ListElem
                 ' Stopping here leaves CanImport True, so an interrupted check still reports the
                 ' ledgers as importable.
                 If g_StopFlag = True Then
                     Exit For
                 End If
-                CountDown = CountDown + 1
                 ' Ledgers with one child node or none are skipped entirely, so they are neither
                 ' added to ledgersCol nor counted as duplicates.
                 If subElem.Nodes().Count > 1 Then
                     Dim strFName = subElem.Attribute("NAME")?.Value
-                    Dim c As String = Trim(strFName)
                     ' Names are cut to 40 characters before counting, so two ledgers that share
                     ' their first 40 characters count as duplicates of each other.
-                    strFName = Left(strFName, 40)
+                    strFName = Left(strFName, ACC_NAME_LEN)
                     ' The count is taken before this name is added below, so the first occurrence
                     ' sees 0 and the second sees 1.
                     Dim CountDupLedger As Integer = GetDuplicateCountInCollection(ledgersCol, strFName)
                     ' PARENT and BILLCREDITPERIOD are read without a null check, so every ledger
                     ' with more than one child must carry both elements.
-                    Dim tRPNTX As String = subElem.Element("PARENT").Value.ToString()
-                    Dim tBILLCREDITPERIOD As String = subElem.Element("BILLCREDITPERIOD").Value.ToString()
+                    Dim strParent As String = subElem.Element("PARENT").Value
+                    Dim strBillCreditPeriod As String = subElem.Element("BILLCREDITPERIOD").Value
                     ledgersCol.Add(strFName)
 
                     If CountDupLedger > 0 Then

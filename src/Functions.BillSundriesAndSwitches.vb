@@ -71,7 +71,7 @@ Partial Module Functions
             End If
             strXml = strXml & "</BillSundry>"
             strXml = RemoveJunkChars(strXml, 6)
-            Dim res As Boolean = FI.SaveMasterFromXML(9, strXml, str1)
+            Dim res As Boolean = FI.SaveMasterFromXML(BS_MAST, strXml, str1)
             If Not res Then
                 LogError(p_busyPath, str1)
             End If
@@ -150,7 +150,7 @@ Partial Module Functions
         s = s & "</Item>"
         s = RemoveJunkChars(s, 6)
         Dim ErrStr As String = ""
-        Dim itemres As Boolean = FI.SaveMasterFromXML(6, s, ErrStr)
+        Dim itemres As Boolean = FI.SaveMasterFromXML(ITEM_MAST, s, ErrStr)
         If Not itemres Then
             ErrStr = "Item Name :  " & LedgerName & " - " & ErrStr
             p_errStr += ErrStr

@@ -16,10 +16,10 @@ Partial Module Functions
         Dim l_name As String
 
         l_name = Path.GetDirectoryName(Application.ExecutablePath)
-        ' Only master types 2 and 6 are given a log file name.
-        If p_MasterType = 2 Then
+        ' Only account and item masters are given a log file name.
+        If p_MasterType = ACC_MAST Then
             l_name &= IIf(Right(Trim(l_name), 1) <> "\", "\", "") & "Tally2BusyDupLedlog.txt"
-        ElseIf p_MasterType = 6 Then
+        ElseIf p_MasterType = ITEM_MAST Then
             l_name &= IIf(Right(Trim(l_name), 1) <> "\", "\", "") & "Tally2BusyDupItemlog.txt"
         End If
         Try
@@ -30,9 +30,9 @@ Partial Module Functions
                 writer.Write(p_FullName & "|" & p_ChangedName & vbCrLf)
             End Using
         Catch ex As Exception
-            If p_MasterType = 2 Then
+            If p_MasterType = ACC_MAST Then
                 Console.WriteLine("Error logging Dupplicate Ledger: " & ex.Message)
-            ElseIf p_MasterType = 6 Then
+            ElseIf p_MasterType = ITEM_MAST Then
                 Console.WriteLine("Error logging Dupplicate Item: " & ex.Message)
             End If
         End Try
@@ -195,13 +195,13 @@ Partial Module Functions
         ' "&amp;" into "&amp;amp;".
         l_XML = ReplaceStr(l_XML, "&", "&amp;")
         Dim l_ErrMsg As String = ""
-        ' The same master type 9 is used to save and to look up the code. On failure the error
+        ' The same master type, BS_MAST, is used to save and to look up the code. On failure the error
         ' goes to the console and 0 is returned.
-        If Not FI.SaveMasterFromXML(9, l_XML, l_ErrMsg) Then
+        If Not FI.SaveMasterFromXML(BS_MAST, l_XML, l_ErrMsg) Then
             Console.WriteLine(p_BSName & ":" & l_ErrMsg)
             CreateBS = 0
         Else
-            CreateBS = FI.MasterName2Code(p_BSName, 9)
+            CreateBS = FI.MasterName2Code(p_BSName, BS_MAST)
         End If
     End Function
 
