@@ -13,16 +13,16 @@ Partial Module Functions
     '*************************************************BILL SUNDRYIES**********************************************
     Private Sub ImportBSMaster(ByRef p_bsName As String, isBSAdditive As Boolean, p_busyPath As String, ByRef p_bscol As Collection)
         Dim strXml As String = ""
-        Dim str As String
-        Dim str1 As String = ""
+        Dim strColVal As String
+        Dim strErr As String = ""
 
         ' The account name keeps the ledger name without its sign marker. For example,
         ' non-additive "Freight" becomes bill sundry "Freight (-)" posting to account "Freight".
-        Dim bsGuid As String = p_bsName
-        If bsGuid.Contains("(-)") Then
-            bsGuid = bsGuid.Replace("(-)", "")
-        ElseIf bsGuid.Contains("(+)") Then
-            bsGuid = bsGuid.Replace("(+)", "")
+        Dim bsAccName As String = p_bsName
+        If bsAccName.Contains("(-)") Then
+            bsAccName = bsAccName.Replace("(-)", "")
+        ElseIf bsAccName.Contains("(+)") Then
+            bsAccName = bsAccName.Replace("(+)", "")
         End If
         If Not isBSAdditive Then
             If Not p_bsName.Contains("(-)") Then
@@ -36,8 +36,8 @@ Partial Module Functions
         ' Both the dedupe check and the stored key use the first 40 characters, so names that
         ' differ only after that merge into one bill sundry. A name longer than 36 characters
         ' loses some or all of the sign suffix when cut.
-        If Not CheckItemInColIfExists(p_bscol, Left(p_bsName, 40), False, str) Then
-            p_bsName = Left(p_bsName, 40)
+        If Not CheckItemInColIfExists(p_bscol, Left(p_bsName, BS_NAME_LEN), False, strColVal) Then
+            p_bsName = Left(p_bsName, BS_NAME_LEN)
             ' The name is recorded before the save, so a failed save is logged but not retried for
             ' the same name in this run.
             p_bscol.Add(p_bsName, p_bsName)
@@ -47,7 +47,7 @@ Partial Module Functions
             strXml = strXml & "<RoundOffNearestVal>1</RoundOffNearestVal>"
             ' Lookups in the GST tax collection use the trimmed, upper-cased bill sundry name,
             ' suffix included.
-            If CheckItemInColIfExists(m_taxOfGSTLedgers, UCase(Trim(p_bsName)), False, str) Then
+            If CheckItemInColIfExists(m_taxOfGSTLedgers, UCase(Trim(p_bsName)), False, strColVal) Then
                 strXml += "<DefaultValue>" & m_taxOfGSTLedgers(UCase(Trim(p_bsName))) & "</DefaultValue>"
             End If
             strXml = strXml & "<PercentOfAmount>100</PercentOfAmount>"
@@ -63,25 +63,25 @@ Partial Module Functions
             strXml = strXml & "<AdjustPurcInPartyAmt>True</AdjustPurcInPartyAmt>"
             strXml = strXml & "<AffectAccountingInSale>True</AffectAccountingInSale>"
             strXml = strXml & "<AffectAccountingInPurc>True</AffectAccountingInPurc>"
-            strXml = strXml & "<SalesAccName>" & bsGuid & "</SalesAccName>"
-            strXml = strXml & "<PurcAccName>" & bsGuid & "</PurcAccName>"
+            strXml = strXml & "<SalesAccName>" & bsAccName & "</SalesAccName>"
+            strXml = strXml & "<PurcAccName>" & bsAccName & "</PurcAccName>"
             ' Type is written only for additive sundries; non-additive ones leave it unset.
             If isBSAdditive Then
                 strXml = strXml & "<Type>1</Type>"
             End If
             strXml = strXml & "</BillSundry>"
             strXml = RemoveJunkChars(strXml, 6)
-            Dim res As Boolean = FI.SaveMasterFromXML(BS_MAST, strXml, str1)
+            Dim res As Boolean = FI.SaveMasterFromXML(BS_MAST, strXml, strErr)
             If Not res Then
-                LogError(p_busyPath, str1)
+                LogError(p_busyPath, strErr)
             End If
         End If
     End Sub
     Public Function EnableSalePurReturn(ByRef p_salePurRetEnabled As Boolean) As Boolean
         ' -1 is the VB/Access value for True; both flags sit in the company options row (RECTYPE
         ' 5, TYPE 0).
-        Dim str As String = "Update CONFIG set B102= -1 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
-        Dim str1 As String = "Update CONFIG set B103= -1 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
+        Dim str As String = "Update CONFIG set B102= -1 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
+        Dim str1 As String = "Update CONFIG set B103= -1 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
 
         Dim ErrStr As String = ""
         Try
@@ -101,7 +101,7 @@ Partial Module Functions
     End Function
     Private Function EnableItemWiseDescInVchSeries(p_vchseriescode As Long) As Boolean
         ' Only the voucher series row whose L1 matches the given code is changed.
-        Dim str As String = "Update CONFIG set B2=-1 WHERE RECTYPE = " & 1 & " AND L1 = " & p_vchseriescode & ""
+        Dim str As String = "Update CONFIG set B2=-1 WHERE RECTYPE = " & CONFIG_VCH_OF & " AND L1 = " & p_vchseriescode & ""
         Dim ErrStr1 As String = ""
         Try
             FI.ExecuteQuery(str)
@@ -117,8 +117,8 @@ Partial Module Functions
         s = s & "<Item>"
         ' The same 40-character name is used for the item and for its sales and purchase accounts,
         ' so those accounts must exist under that truncated name.
-        s = s & "<Name>" & Left(LedgerName, 40) & "</Name>"
-        s = s & "<PrintName>" & Left(LedgerName, 40) & "</PrintName>"
+        s = s & "<Name>" & Left(LedgerName, ITEM_NAME_LEN) & "</Name>"
+        s = s & "<PrintName>" & Left(LedgerName, ITEM_NAME_LEN) & "</PrintName>"
         s = s & "<ParentGroup>General</ParentGroup>"
         s = s & "<MainUnit>N.A.</MainUnit>"
         s = s & "<AltUnit>N.A.</AltUnit>"
@@ -126,9 +126,9 @@ Partial Module Functions
         s = s & "<ConFactorType>1</ConFactorType>"
         s = s & "<PackingUnitName>N.A.</PackingUnitName>"
         s = s & "<SpecifySalesAcc>True</SpecifySalesAcc>"
-        s = s & "<SalesAccount>" & Left(LedgerName, 40) & "</SalesAccount>"
+        s = s & "<SalesAccount>" & Left(LedgerName, ACC_NAME_LEN) & "</SalesAccount>"
         s = s & "<SpecifyPurcAcc>True</SpecifyPurcAcc>"
-        s = s & "<PurchaseAccount>" & Left(LedgerName, 40) & "</PurchaseAccount>"
+        s = s & "<PurchaseAccount>" & Left(LedgerName, ACC_NAME_LEN) & "</PurchaseAccount>"
         If Not hsnCode = "" Then
             s = s & "<HSNCode>" & hsnCode & "</HSNCode>"
         End If
@@ -185,17 +185,17 @@ Partial Module Functions
         End If
         Return CDbl(p_str)
     End Function
-    Private Function checkForInvalidLedgerItem(ledgerItemEntries As IEnumerable(Of XElement), mastername1 As String) As Boolean
+    Private Function checkForInvalidLedgerItem(ledgerItemEntries As IEnumerable(Of XElement), masterName As String) As Boolean
         Dim result As Boolean = False
         ' Entries without child elements are skipped. The rest must carry a LEDGERNAME element.
         For Each stockAllocEntry In ledgerItemEntries
             If stockAllocEntry.Elements.Count > 0 Then
                 Dim itemName As String = stockAllocEntry.Element("LEDGERNAME").Value
-                itemName = Left(itemName, 40)
+                itemName = Left(itemName, ACC_NAME_LEN)
                 Dim colValue As String = ""
                 ' Returns True at the first ledger that is not in the known-ledger collection and
                 ' is neither the master ledger nor a GST or round-off ledger.
-                If Not ((Left(itemName, 40).Equals(mastername1) Or UCase(itemName).Contains("GST") Or UCase(itemName).Contains("ROUNDING OFF") Or UCase(itemName).Contains("ROUND OFF")) And Not CheckItemInColIfExists(m_ledgerItemNameCol, itemName, False, colValue)) Then
+                If Not ((itemName.Equals(masterName) Or UCase(itemName).Contains("GST") Or UCase(itemName).Contains("ROUNDING OFF") Or UCase(itemName).Contains("ROUND OFF")) And Not CheckItemInColIfExists(m_ledgerItemNameCol, itemName, False, colValue)) Then
                     If Not CheckItemInColIfExists(m_ledgerItemNameCol, itemName, False, colValue) Then
                         result = True
                         Exit For
@@ -209,10 +209,10 @@ Partial Module Functions
         Dim result As Boolean = False
         Try
             Dim vchCode = CStr(vchseriesCode)
-            ' Both calls use the Purchase series with type 2 regardless of p_vchtype. Only the
+            ' Both calls use the Purchase series with type PURCHASE regardless of p_vchtype. Only the
             ' result of the copy is returned.
-            Dim multiseriesId As Integer = FI1.SaveVchSeriesForMultiSeriesCreation("Purchase", 2)
-            result = FI1.CopySeriesConfig(2, "Purchase", vchCode, "")
+            Dim multiseriesId As Integer = FI1.SaveVchSeriesForMultiSeriesCreation("Purchase", PURCHASE)
+            result = FI1.CopySeriesConfig(PURCHASE, "Purchase", vchCode, "")
         Catch ex As Exception
             Console.WriteLine(ex.Message)
             result = False
@@ -222,7 +222,7 @@ Partial Module Functions
     Public Function InvVch(p_VchType As Integer) As Boolean
         ' Voucher types listed here are treated as inventory vouchers; any other type returns
         ' False.
-        If p_VchType = 9 Or p_VchType = 2 Or p_VchType = 11 Or p_VchType = 4 Or p_VchType = 6 Or p_VchType = 12 Or p_VchType = 13 Or p_VchType = 7 Or p_VchType = SALE_QUOTATION Or p_VchType = PURCHASE_QUOTATION Or p_VchType = PURCHASE_INDENT Then
+        If p_VchType = SALE Or p_VchType = PURCHASE Or p_VchType = MATERIAL_ISSUE Or p_VchType = MATERIAL_RECEIPT Or p_VchType = PRODUCTION Or p_VchType = SALE_ORDER Or p_VchType = PURCHASE_ORDER Or p_VchType = UNASSEMBLE Or p_VchType = SALE_QUOTATION Or p_VchType = PURCHASE_QUOTATION Or p_VchType = PURCHASE_INDENT Then
             Return True
         Else
             Return False
@@ -340,7 +340,7 @@ Partial Module Functions
         Return result
     End Function
     Private Function EnableOrderProcessing(p_Errstr As String) As Boolean
-        Dim str As String = "Update CONFIG set B22=-1 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
+        Dim str As String = "Update CONFIG set B22=-1 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
         Try
             FI.ExecuteQuery(str)
             Comp.load(p_Errstr)
@@ -351,7 +351,7 @@ Partial Module Functions
         End Try
     End Function
     Public Function switchOffSingleEntry(p_Errstr As String) As Boolean
-        Dim str As String = "Update CONFIG set B26= -1 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
+        Dim str As String = "Update CONFIG set B26= -1 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
         Try
             FI.ExecuteQuery(str)
             Comp.load(p_Errstr)
@@ -365,7 +365,7 @@ Partial Module Functions
         End Try
     End Function
     Private Function enableMultipleItemAlias(p_Errstr As String) As Boolean
-        Dim str As String = "Update CONFIG set B137=-1 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
+        Dim str As String = "Update CONFIG set B137=-1 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
         Try
             FI.ExecuteQuery(str)
             Comp.load(p_Errstr)

@@ -18,7 +18,7 @@ Partial Module Functions
     Public Function CanImportItemsTallyToBusy(ByVal p_TallyXML As String, ByRef p_ErrStr As String, ByRef itemscol As Collection) As Boolean
 
         Dim ItemName As String
-        Dim Alias1, ParentName, Stktype As String
+        Dim ParentName As String
 
         Dim currItemEle As IEnumerable(Of XElement)
 
@@ -31,30 +31,21 @@ Partial Module Functions
 
             currItemEle = xmlDoc.Descendants("STOCKITEM")
 
-            Dim ItemTotalCnt As Long = currItemEle.LongCount
-
-
-            Dim counter As Long = 0
-            Dim ItemCount As Integer = 0
 
             ' g_StopFlag is checked before each item, so a stop request ends the scan at the next
             ' item.
             For Each currItem In currItemEle
                 If g_StopFlag Then Exit For
-                counter += 1
                 ItemName = currItem.Attribute("NAME")?.Value
                 ItemName = Trim(ItemName)
-                Alias1 = currItem.Attribute("RESERVEDNAME")?.Value
 
-                Stktype = ""
                 ParentName = currItem.Element("PARENT").Value
 
-                ItemName = Left(ItemName, 40)
+                ItemName = Left(ItemName, ITEM_NAME_LEN)
                 ' The count is taken before the name is added, so the first occurrence gets 0 and
                 ' the second gets 1.
                 Dim DupCnt As Integer = GetDuplicateCountInCollection(itemscol, ItemName)
-                Dim newkey As String = ItemName
-                itemscol.Add(newkey)
+                itemscol.Add(ItemName)
                 If DupCnt > 0 Then
                     If DupCnt > 40 Then
                         CanImportItemsTallyToBusy = False
@@ -109,7 +100,7 @@ Partial Module Functions
 
         ' FI is late-bound under Option Strict Off, so a missing ExecuteQuery member shows up only
         ' at run time and is handled by the Catch below.
-        strQuery = "Update CONFIG set B4=1 WHERE RECTYPE = " & 1 & " AND L1 = " & p_SeriesCode
+        strQuery = "Update CONFIG set B4=1 WHERE RECTYPE = " & CONFIG_VCH_OF & " AND L1 = " & p_SeriesCode
 
         Try
             FI.ExecuteQuery(strQuery)
@@ -124,7 +115,7 @@ Partial Module Functions
     Public Function EnableMultiGodown() As Boolean
         Dim strQuery As String
 
-        strQuery = "Update CONFIG set B78=0 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
+        strQuery = "Update CONFIG set B78=0 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
 
         Try
             FI.ExecuteQuery(strQuery)
@@ -139,7 +130,7 @@ Partial Module Functions
     Public Function EnableMultiCurrency(ByRef p_Errstr As String) As Boolean
         Dim strQuery As String
 
-        strQuery = "Update CONFIG set B4=-1 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
+        strQuery = "Update CONFIG set B4=-1 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
 
         Try
             FI.ExecuteQuery(strQuery)
@@ -232,7 +223,7 @@ Partial Module Functions
     Private Function EnableMultiGodown(p_Errstr As String) As Boolean
         Dim strQuery As String
 
-        strQuery = "Update CONFIG set B78=0 WHERE RECTYPE = " & 5 & " AND TYPE = 0"
+        strQuery = "Update CONFIG set B78=0 WHERE RECTYPE = " & CONFIG_COMP_OPTIONS & " AND TYPE = 0"
 
         Try
             FI.ExecuteQuery(strQuery)
@@ -346,7 +337,7 @@ Partial Module Functions
     End Function
 
     ''' <summary>
-    ''' For example, "Months" with "3" gives 90, because a month counts as CALL_ALLOCATION days. An
+    ''' For example, "Months" with "3" gives 90, because a month counts as 30 days. An
     ''' unknown period returns the value unchanged. A non-numeric value throws in CInt.
     ''' </summary>
     Public Function GetNoOfDays(p_TimePeriod As String, p_TimePeriodVal As String) As String
@@ -354,7 +345,7 @@ Partial Module Functions
         p_TimePeriod = p_TimePeriod.ToUpper
         Select Case p_TimePeriod
             Case "WEEKS" : GetNoOfDays = CInt(p_TimePeriodVal) * 7
-            Case "MONTHS" : GetNoOfDays = CInt(p_TimePeriodVal) * CALL_ALLOCATION
+            Case "MONTHS" : GetNoOfDays = CInt(p_TimePeriodVal) * 30
             Case "YEARS" : GetNoOfDays = CInt(p_TimePeriodVal) * 365
             Case Else : GetNoOfDays = p_TimePeriodVal
         End Select
