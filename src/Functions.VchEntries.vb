@@ -54,7 +54,7 @@ Partial Module Functions
         LedgerName = RemoveJunkChars(LedgerName, JunkCharType.AccountName)
         ' Renaming, then junk removal, then truncation to 40 characters. Truncating earlier could
         ' cut a name before it matches its changed-name entry.
-        LedgerName = Left(LedgerName, 40)
+        LedgerName = Left(LedgerName, ACC_NAME_LEN)
         BSAmt = ledger.Element("AMOUNT").Value
          ' CurrencyName is ByRef. Once detected it is kept by the caller's variable, so later
          ' ledgers of the same voucher skip detection and reuse it.

@@ -61,7 +61,7 @@ Partial Module Functions
             End Select
 
             Dim strParty As String = Trim(If(xVch.Element("PARTYLEDGERNAME")?.Value, ""))
-            If strParty <> "" Then strParty = Left(RemoveJunkChars(GetChangedName(p_ChangedAccNamesCol, strParty), JunkCharType.AccountName), 40)
+            If strParty <> "" Then strParty = Left(RemoveJunkChars(GetChangedName(p_ChangedAccNamesCol, strParty), JunkCharType.AccountName), ACC_NAME_LEN)
             Dim xLedgers As List(Of XElement) = xVch.Elements().Where(Function(x) x.Name.LocalName = "LEDGERENTRIES.LIST" Or x.Name.LocalName = "ALLLEDGERENTRIES.LIST").Where(Function(x) x.Elements.Count > 0).ToList()
             Dim strInvTag As String = GetInventoryTagNameFromXML(xVch)
             Dim blnInvVch As Boolean = InvVch(intVchType)
@@ -134,7 +134,7 @@ Partial Module Functions
 
                 If strInvTag <> "" Then
                     For Each xInv As XElement In xVch.Elements(strInvTag).Where(Function(x) x.Elements.Count > 0)
-                        Dim strItemName As String = Left(RemoveJunkChars(GetChangedName(p_ChangedItemNamesCol, Trim(xInv.Element("STOCKITEMNAME").Value)), JunkCharType.AccountName), 40)
+                        Dim strItemName As String = Left(RemoveJunkChars(GetChangedName(p_ChangedItemNamesCol, Trim(xInv.Element("STOCKITEMNAME").Value)), JunkCharType.AccountName), ITEM_NAME_LEN)
                         Dim xBatches As List(Of XElement) = xInv.Elements("BATCHALLOCATIONS.LIST").Where(Function(x) x.Elements.Count > 0).ToList()
                         Dim strBatchNo() As String = {}, strMfg() As String = {}, strExp() As String = {}
                         Dim strStock() As String = {If(xInv.Element("BILLEDQTY")?.Value, "")}
@@ -155,7 +155,7 @@ Partial Module Functions
                         If strPrice <> "" Then strPrice = CStr(Math.Abs(text2Dbl(strPrice)))
                         Dim strGSTRate As String = If(xInv.Descendants("RATEDETAILS.LIST").FirstOrDefault(Function(r) r.Element("GSTRATEDUTYHEAD")?.Value = "IGST")?.Element("GSTRATE")?.Value, "0")
                         Dim strSalesPurcAcc As String = If(xInv.Element("ACCOUNTINGALLOCATIONS.LIST")?.Element("LEDGERNAME")?.Value, "")
-                        If strSalesPurcAcc <> "" Then strSalesPurcAcc = Left(RemoveJunkChars(GetChangedName(p_ChangedAccNamesCol, strSalesPurcAcc), JunkCharType.AccountName), 40)
+                        If strSalesPurcAcc <> "" Then strSalesPurcAcc = Left(RemoveJunkChars(GetChangedName(p_ChangedAccNamesCol, strSalesPurcAcc), JunkCharType.AccountName), ACC_NAME_LEN)
                         Dim strDesc() As String = xInv.Descendants("BASICUSERDESCRIPTION").Select(Function(x) RemoveJunkChars(Trim(x.Value), 6)).Where(Function(x) x <> "").ToArray()
                         ' Item-wise descriptions are switched on once for the series of the type.
                         If strDesc.Length > 0 AndAlso Not CheckItemInColIfExists(accVchSeriesCodeCol, "Desc" & intVchType, False, strTmp) Then
