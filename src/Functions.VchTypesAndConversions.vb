@@ -67,16 +67,16 @@ Partial Module Functions
     ''' empty table gives an empty collection.
     ''' </summary>
     Public Function GetVchList() As Collection
-        Dim l_Object As Object
+        Dim l_Conn As Object
         Dim l_Rs As Object
         Dim l_VchList As Collection
 
-        l_Object = CreateObject("ADODB.CONNECTION")
+        l_Conn = CreateObject("ADODB.CONNECTION")
         l_Rs = CreateObject("ADODB.Recordset")
         l_VchList = New Collection
 
-        l_Object.open("DSN=TallyODBC64_9000")
-        l_Rs.open("SELECT $Name FROM VoucherTypes", l_Object)
+        l_Conn.open("DSN=TallyODBC64_9000")
+        l_Rs.open("SELECT $Name FROM VoucherTypes", l_Conn)
 
         Do While Not l_Rs.EOF
             Dim l_VchName As String = l_Rs.Fields(0).Value
@@ -85,7 +85,7 @@ Partial Module Functions
         Loop
 
         l_Rs.Close()
-        l_Object.Close()
+        l_Conn.Close()
 
         Return l_VchList
     End Function
@@ -305,8 +305,6 @@ Text2Time_Err:
             GetDateFromStr = FI.Convert2Date(l_Day, l_Month, l_Year, 1)
         End If
 
-        GetDateFromStr = GetDateFromStr
-
     End Function
 
     Public Function GetDateTimeFromStr(p_DateTimeStr As String) As Date
@@ -339,8 +337,6 @@ Text2Time_Err:
             End If
         End If
 
-        GetDateTimeFromStr = GetDateTimeFromStr
-
     End Function
 
     Private Function GetDefaultValue(p_FldType As Integer) As Object
@@ -357,8 +353,6 @@ Text2Time_Err:
             Case ft_Boolean
                 GetDefaultValue = VariantType.Empty
         End Select
-
-        GetDefaultValue = GetDefaultValue
 
     End Function
 
@@ -481,18 +475,15 @@ Text2Time_Err:
 
     Public Function GetBusyDataPath(p_BusyPath As String) As String
         Dim l_DataPathFile As String
-        Dim l_DataPath As String
-
-        l_DataPathFile = "DP.txt"
 
         ' Reads <p_BusyPath>\SYSTEM\DP.txt. A missing file gives "". The whole file is returned,
         ' trimmed, so a trailing newline is dropped.
-        l_DataPath = System.IO.Path.Combine(p_BusyPath, "SYSTEM", l_DataPathFile)
+        l_DataPathFile = System.IO.Path.Combine(p_BusyPath, "SYSTEM", "DP.txt")
 
         Dim l_BusyDataPath As String = ""
 
-        If System.IO.File.Exists(l_DataPath) Then
-            l_BusyDataPath = System.IO.File.ReadAllText(l_DataPath)
+        If System.IO.File.Exists(l_DataPathFile) Then
+            l_BusyDataPath = System.IO.File.ReadAllText(l_DataPathFile)
         End If
 
         Return l_BusyDataPath.Trim()
