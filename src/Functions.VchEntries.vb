@@ -331,7 +331,7 @@ Partial Module Functions
                                   ItemName As String, MainUnitName As String, MainQty As String,
                                   AltQty As String, ItemHSNCode As String, GSTRate As String, ListPrice As String, Price As String, Amt As String,
                                   CurrencyName As String, PriceAltCur As String, AmtAltCur As String, CurrencyConvRate As String, DiscountPercent As String,
-                                  discamt As String, mastername2 As String, SalesPurcAccName As String, tallycurrencyname As String,
+                                  discamt As String, MCName As String, SalesPurcAccName As String, tallycurrencyname As String,
                                   batchno() As String, BatchMfgDate() As String, BatchExpDate() As String, BatchWiseStock() As String, totalBatchAmt() As String, BatchWiseStockPrice() As String, AltUnitName As String, PriceForAltUnit As Boolean, itemdescList() As String, p_isItemWiseDescGiven As Boolean, Optional p_Item As XElement = Nothing,
                                Optional ByRef IsInputSubDet As Boolean = False) As String
         ' ListPrice is always reset on entry, so any value passed in is ignored. It is later set
@@ -523,7 +523,7 @@ Partial Module Functions
 
             strToRet += "<Discount>" & discamt & "</Discount>"
         End If
-        strToRet += "<MC>" & mastername2 & "</MC>"
+        strToRet += "<MC>" & MCName & "</MC>"
         strToRet += "<BatchEntries>"
         For batchctr = 0 To batchno.Length - 1
             strToRet += "<BatchDetails>"
