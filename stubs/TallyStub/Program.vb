@@ -23,7 +23,7 @@ Module Program
                     strReply = Answer(sr.ReadToEnd())
                 End Using
             Catch ex As Exception
-                strReply = "<RESPONSE><ERRORS>1</ERRORS><LINEERROR>" & SecurityElement(ex.Message) & "</LINEERROR></RESPONSE>"
+                strReply = "<RESPONSE><ERRORS>1</ERRORS><LINEERROR>" & System.Security.SecurityElement.Escape(ex.Message) & "</LINEERROR></RESPONSE>"
             End Try
             Dim bytReply As Byte() = Encoding.UTF8.GetBytes(strReply)
             objCtx.Response.ContentType = "text/xml; charset=utf-8"
@@ -32,10 +32,6 @@ Module Program
             objCtx.Response.Close()
         Loop
     End Sub
-
-    Private Function SecurityElement(p_Text As String) As String
-        Return System.Security.SecurityElement.Escape(p_Text)
-    End Function
 
     ''' <summary>
     ''' The text of the first tag of that name, spaces inside the tag and around the text ignored;
@@ -88,7 +84,7 @@ Module Program
             Dim xOld As XElement = m_Data.Element("MASTERS").Elements("CURRENCY").FirstOrDefault(Function(c) strGuid <> "" AndAlso c.Element("GUID")?.Value = strGuid)
             If xOld Is Nothing Then xOld = m_Data.Element("MASTERS").Elements("CURRENCY").FirstOrDefault(Function(c) c.@NAME = xNew.@NAME)
             If xOld Is Nothing Then
-                Return "<RESPONSE><CREATED>0</CREATED><ALTERED>0</ALTERED><ERRORS>1</ERRORS><EXCEPTIONS>0</EXCEPTIONS><LINEERROR>Currency '" & SecurityElement(xNew.@NAME) & "' does not exist</LINEERROR></RESPONSE>"
+                Return "<RESPONSE><CREATED>0</CREATED><ALTERED>0</ALTERED><ERRORS>1</ERRORS><EXCEPTIONS>0</EXCEPTIONS><LINEERROR>Currency '" & System.Security.SecurityElement.Escape(xNew.@NAME) & "' does not exist</LINEERROR></RESPONSE>"
             End If
             xNew.Attribute("ACTION")?.Remove()
             xOld.ReplaceWith(xNew)
