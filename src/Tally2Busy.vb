@@ -490,12 +490,12 @@ Public Class Tally2Busy
         If ValidateUserInput() = False Then Exit Sub
         g_StopFlag = False
         Dim strErrStr As String = ""
-        Dim strBusyDBPath, strDataPath, strCompName As String
+        Dim strBusyDBPath, strDataPath, strCompCode As String
         Dim intFinYear As Int16
 
         strBusyDBPath = Me.txtBusyPath.Text
         strDataPath = Me.txtDataPath.Text
-        strCompName = Me.lstCompany.Items(Me.cmbComp.SelectedIndex)
+        strCompCode = Me.lstCompany.Items(Me.cmbComp.SelectedIndex)
         intFinYear = Convert.ToInt16(Me.cmbFinYear.Text) 'financial year to be imported
 
         Dim strTallyServer As String
@@ -507,7 +507,7 @@ Public Class Tally2Busy
         strErrLogPath = strErrLogPath + IIf(Strings.Right(Trim(strErrLogPath), 1) <> "\", "\", "") & "Tally2BusyErrorlog.txt"
 
         Dim strBusyDataPath As String
-        strBusyDataPath = strDataPath & IIf(Strings.Right(Trim(strDataPath), 1) <> "\", "\", "") & strCompName
+        strBusyDataPath = strDataPath & IIf(Strings.Right(Trim(strDataPath), 1) <> "\", "\", "") & strCompCode
 
         Dim strAccGrpMapFile As String
         strAccGrpMapFile = strBusyDataPath & IIf(Strings.Right(Trim(strBusyDataPath), 1) <> "\", "\", "") & "Tally2BusyAccGrpMap.txt"
@@ -539,7 +539,7 @@ Public Class Tally2Busy
 
             ' strErrStr carries the error message here and in every later step, so it is
             ' cleared before steps whose message is checked.
-            If Not InitializeBusyObjects(strBusyDBPath, strDataPath, strCompName, intFinYear, strErrStr, useSQL) Then
+            If Not InitializeBusyObjects(strBusyDBPath, strDataPath, strCompCode, intFinYear, strErrStr, useSQL) Then
                 MessageBox.Show(strErrStr, "Can't proceed!")
                 Me.cmdPreSaveCheck.Enabled = True : Me.cmdTransfer.Enabled = True
                 Me.Panel1.Enabled = True : Me.Panel2.Enabled = True
@@ -953,12 +953,12 @@ Public Class Tally2Busy
     Private Async Function PreSaveCheck() As Task(Of Boolean)
         g_StopFlag = False
         Dim strErrStr As String = ""
-        Dim strBusyDBPath, strDataPath, strCompName As String
+        Dim strBusyDBPath, strDataPath, strCompCode As String
         Dim intFinYear As Int16
 
         strBusyDBPath = Me.txtBusyPath.Text
         strDataPath = Me.txtDataPath.Text
-        strCompName = Me.lstCompany.Items(Me.cmbComp.SelectedIndex)
+        strCompCode = Me.lstCompany.Items(Me.cmbComp.SelectedIndex)
         intFinYear = Convert.ToInt16(Me.cmbFinYear.Text) 'financial year to be imported
 
         Dim strTallyServer As String
@@ -973,7 +973,7 @@ Public Class Tally2Busy
         strErrLogPath = strErrLogPath + IIf(Strings.Right(Trim(strErrLogPath), 1) <> "\", "\", "") & "Tally2BusyErrorlog.txt"
 
         Dim strBusyDataPath As String
-        strBusyDataPath = strDataPath & IIf(Strings.Right(Trim(strDataPath), 1) <> "\", "\", "") & strCompName
+        strBusyDataPath = strDataPath & IIf(Strings.Right(Trim(strDataPath), 1) <> "\", "\", "") & strCompCode
 
         Dim strAccGrpMapFile As String
         strAccGrpMapFile = strBusyDataPath & IIf(Strings.Right(Trim(strBusyDataPath), 1) <> "\", "\", "") & "Tally2BusyAccGrpMap.txt"
