@@ -238,7 +238,6 @@ Partial Module Functions
 
     Private Sub CreateTaxCategoryMast(p_TaxCatName As String, p_TaxRate As Double, p_BusyPath As String, ByRef p_ErrStr As String)
 
-        Dim errString As String = ""
         Dim warningString As String = ""
 
         Dim CategoryXml As String = "<TaxCategory>"
@@ -294,34 +293,34 @@ Partial Module Functions
         For i As Integer = 0 To MaterialCentre.Length - 1
             Dim key As String = MaterialCentre(i)
 
-            Dim value11, value22, value33 As Double
+            Dim dblStock, dblAltStock, dblPrice As Double
 
             If altUnitReq = True Then
-                value11 = text2Dbl(ExtractStock(StockMCWIse(i), "main"))
-                value22 = text2Dbl(ExtractStock(StockMCWIse(i), "alt"))
+                dblStock = text2Dbl(ExtractStock(StockMCWIse(i), "main"))
+                dblAltStock = text2Dbl(ExtractStock(StockMCWIse(i), "alt"))
             Else
-                value11 = text2Dbl(StockMCWIse(i).Replace(MainUnit, ""))
-                value22 = 0
+                dblStock = text2Dbl(StockMCWIse(i).Replace(MainUnit, ""))
+                dblAltStock = 0
             End If
 
             ' An empty price counts as 0. Otherwise the "/unit" suffix is removed, so "12.50/Nos"
             ' with MainUnit "Nos" gives 12.5.
             If StockPriceMCWise(i).Equals("") Then
-                value33 = 0
+                dblPrice = 0
             Else
-                value33 = text2Dbl(StockPriceMCWise(i).Replace("/" + MainUnit, ""))
+                dblPrice = text2Dbl(StockPriceMCWise(i).Replace("/" + MainUnit, ""))
             End If
 
             ' Main stock, alt stock and prices are all summed per centre, so a repeated centre
             ' gets the total of its prices, not the average.
             If Stkdict.ContainsKey(key) Then
-                Stkdict(key) = text2Dbl(Stkdict(key)) + text2Dbl(value11)
-                AltStkdict(key) = text2Dbl(AltStkdict(key)) + text2Dbl(value22)
-                pricedict(key) = text2Dbl(pricedict(key)) + text2Dbl(value33)
+                Stkdict(key) = text2Dbl(Stkdict(key)) + text2Dbl(dblStock)
+                AltStkdict(key) = text2Dbl(AltStkdict(key)) + text2Dbl(dblAltStock)
+                pricedict(key) = text2Dbl(pricedict(key)) + text2Dbl(dblPrice)
             Else
-                Stkdict(key) = value11
-                AltStkdict(key) = value22
-                pricedict(key) = value33
+                Stkdict(key) = dblStock
+                AltStkdict(key) = dblAltStock
+                pricedict(key) = dblPrice
             End If
         Next
 
@@ -359,7 +358,6 @@ Partial Module Functions
     Private Function GetItemXMLForPhyStk(p_Item As XElement, ByRef P_Qty As String, ByRef p_AltQty As String, ByRef p_MainUnitName As String, ByRef p_IsInputSubDet As Boolean) As String
 
         Dim i As Integer
-        Dim ItemXmlN As String = ""
         Dim BatchName() As String
         Dim ItemXmlPhyStkN As String = ""
         Dim ItemBatchmfdOn() As String
@@ -405,13 +403,12 @@ Partial Module Functions
 
                 End If
             End If
-            If i < ItemBatchmfdOn.Length AndAlso Not ItemBatchmfdOn(i) = "" AndAlso Not ItemBatchmfdOn(i) = "" Then
+            If i < ItemBatchmfdOn.Length AndAlso Not ItemBatchmfdOn(i) = "" Then
                 Dim takeMfddate As String = getDateFromString(ItemBatchmfdOn(i))
                 ' A manufacture date that getDateFromString cannot read is tried again with
                 ' parseDate.
                 If takeMfddate.Equals("") And Not ItemBatchmfdOn(i) = "" Then
-                    Dim Resulr As String = parseDate(ItemBatchmfdOn(i))
-                    takeMfddate = Resulr
+                    takeMfddate = parseDate(ItemBatchmfdOn(i))
                 End If
                 ItemXmlPhyStkN &= "<MfgDate>" & takeMfddate & "</MfgDate>"
             End If
