@@ -37,7 +37,6 @@ Partial Module Functions
             If groupXMLnode.Value <> "0" And groupXMLnode.Elements.Count > 1 Then
                 Dim groupName = groupXMLnode.Attribute("NAME")?.Value
                 Dim parentGrpName = groupXMLnode.Element("PARENT")?.Value
-                Dim parent As String = groupXMLnode.Element("PARENT")?.Value
 
                 'Add account groups including primary, so that these can be looked up later in AccountList
                 Dim l_Tbl As String = ""
@@ -46,7 +45,7 @@ Partial Module Functions
                     ' the renamed-group skip below, so every group stays available to the parent
                     ' walk. When a name repeats, the first parent recorded is kept.
                     If CheckItemInColIfExists(m_groupParentCol, groupName, False, l_Tbl) = False Then
-                        m_groupParentCol.Add(If(parent, ""), groupName)
+                        m_groupParentCol.Add(If(parentGrpName, ""), groupName)
                     End If
                 End If
 
